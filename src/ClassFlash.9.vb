@@ -1,0 +1,753 @@
+Option Compare Text
+
+Imports System.IO
+Imports UP2013Module.ModuleDesign
+Imports UP2013Module.ModuleDLL
+Imports System.Threading
+
+Partial Friend Class ClassFlash
+
+
+#Region "Spi Function"
+
+    ''' <summary>
+    ''' SPI NAND ID
+    ''' </summary>
+    Private Function SpiNandReadId_w9Fr00r3B(ByVal adno As Integer, ByRef idm As String, ByRef idv As String) As Boolean
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, 2 ^ adno)
+        clsDll.Op(10, 0)
+
+        clsDll.Op(23, &HFF)
+
+        clsDll.Op(10, 1)
+        Thread.Sleep(1)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H9F)
+        ' The first byte after 9Fh is read and dropped. idm is the next byte, and idv joins the
+        ' two bytes after that.
+        clsDll.Ip(22)
+        idm = Hex00(clsDll.Ip(22) And &HFF)
+        idv = Hex00(clsDll.Ip(22) And &HFF)
+        idv = idv + Hex00(clsDll.Ip(22) And &HFF)
+
+
+        clsDll.Op(10, 1)
+        clsDll.Op(23, &HFF)
+        Thread.Sleep(10)
+
+        Return True
+
+    End Function
+
+    Private Function SpiNandReadId_w9Fw00r3B(ByVal adno As Integer, ByRef idm As String, ByRef idv As String) As Boolean
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, 2 ^ adno)
+        clsDll.Op(10, 0)
+
+        clsDll.Op(23, &HFF)
+
+        clsDll.Op(10, 1)
+        Thread.Sleep(1)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H9F)
+        ' This variant sends a 00h byte in place of the dropped read, so the ID bytes start with
+        ' the first read.
+        clsDll.Op(24, &H0)
+        idm = Hex00(clsDll.Ip(22) And &HFF)
+        idv = Hex00(clsDll.Ip(22) And &HFF)
+        idv = idv + Hex00(clsDll.Ip(22) And &HFF)
+
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H5)
+        clsDll.Op(24, &HA0)
+        ' Besides the ID, this variant saves the A0h, B0h and C0h register values for the site,
+        ' eight slots per site: site 2 uses mSpiReg(16) to mSpiReg(18). mSpiReg must hold at least
+        ' 8 * site count bytes.
+        mSpiReg(8 * adno) = clsDll.Ip(22) And &HFF
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H5)
+        clsDll.Op(24, &HB0)
+        mSpiReg(8 * adno + 1) = clsDll.Ip(22) And &HFF
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H5)
+        clsDll.Op(24, &HC0)
+        mSpiReg(8 * adno + 2) = clsDll.Ip(22) And &HFF
+
+        clsDll.Op(10, 1)
+        clsDll.Op(23, &HFF)
+        Thread.Sleep(10)
+
+        Return True
+
+    End Function
+    Private Function SpiNandReadId_w9Fr3B(ByVal adno As Integer, ByRef idm As String, ByRef idv As String) As Boolean
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, 2 ^ adno)
+        clsDll.Op(10, 0)
+
+        clsDll.Op(23, &HFF)
+
+        clsDll.Op(10, 1)
+        Thread.Sleep(1)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H9F)
+        ' This variant takes idm from the very first byte after 9Fh, with no dummy byte.
+        idm = Hex00(clsDll.Ip(22) And &HFF)
+        idv = Hex00(clsDll.Ip(22) And &HFF)
+        idv = idv + Hex00(clsDll.Ip(22) And &HFF)
+
+
+        clsDll.Op(10, 1)
+        clsDll.Op(23, &HFF)
+        Thread.Sleep(10)
+
+        Return True
+
+    End Function
+
+    ''' <summary>
+    ''' Lock Register
+    ''' </summary>
+    Private Function SpiNandLockReg() As Boolean
+
+        Dim s As String = ""
+        Dim i As Integer
+        Dim sk As Integer
+
+        For i = 0 To mDev.Md - 1
+
+            sk = 2 ^ i
+            ' Sites whose bit is clear in mRep.Md are skipped. Bit i belongs to site i, so site 3
+            ' is bit value 8.
+            If (mRep.Md And sk) = 0 Then
+                Continue For
+            End If
+
+            clsDll.Op(10, 1)
+            clsDll.Op(35, sk)
+            clsDll.Op(10, 0)
+            clsDll.Op(23, &HFF)
+            clsDll.Op(10, 1)
+            Thread.Sleep(10)
+
+            '1Fh,Bh
+            clsDll.Op(10, 0)
+            clsDll.Op(23, &H6)
+            clsDll.Op(10, 1)
+            clsDll.Op(10, 0)
+            clsDll.Op(23, &H1F)
+            clsDll.Op(23, &HA0)
+            clsDll.Op(23, mSpiReg(8 * i))
+            clsDll.Op(10, 1)
+            Thread.Sleep(20)
+
+            '1Fh,Bh
+            clsDll.Op(10, 0)
+            clsDll.Op(23, &H6)
+            clsDll.Op(10, 1)
+            clsDll.Op(10, 0)
+            clsDll.Op(23, &H1F)
+            clsDll.Op(23, &HB0)
+            clsDll.Op(23, mSpiReg(8 * i + 1))
+            clsDll.Op(10, 1)
+
+            s = s & CStr(i + 1) & ":" & "1F A0 " & Hex00(mSpiReg(8 * i)) & " 1F B0 " & Hex00(mSpiReg(8 * i + 1)) & ","
+
+        Next
+
+        Return True
+
+    End Function
+
+    Private Function SpiNandUnlock(ByVal smd As Integer, ByVal eccEnable As Boolean) As Boolean
+        Dim bOk As Boolean = False
+        ' The first matching name wins, and Option Compare Text makes InStr ignore case. A name
+        ' that matches none of the tests goes to the ECCB019 routine.
+        If InStr(UCase("SpiNAND_DB63_UID"), "SPINAND_ECC90") > 0 Then
+            bOk = SpiNandUnlock_ECC9010(smd, eccEnable)
+        ElseIf InStr(UCase("SpiNAND_DB63_UID"), "SPINAND_ECCB001") > 0 Then
+            bOk = SpiNandUnlock_ECCB001(smd, eccEnable)
+        ElseIf InStr(UCase("SpiNAND_DB63_UID"), "SPINAND_ECCB008") > 0 Then
+            bOk = SpiNandUnlock_ECCB008(smd, eccEnable)
+        Else
+            bOk = SpiNandUnlock_ECCB019(smd, eccEnable)
+        End If
+        Return bOk
+    End Function
+    Private Function SpiNandUnlock_ECCB019(ByVal smd As Integer, ByVal eccEn As Boolean) As Boolean
+        Dim st As String = Hex(smd) & ":FF 1F A0 00 1F B0"
+        clsDll.Op(10, 1)
+        clsDll.Op(35, smd)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &HFF)
+        clsDll.Op(10, 1)
+        Thread.Sleep(10)
+
+        '1Fh,Bh
+        clsDll.Op(10, 0)
+        ' Each 1Fh write is sent after its own 06h frame. Keep each pair together if the steps are
+        ' reordered.
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HA0)
+        clsDll.Op(23, &H0)
+        clsDll.Op(10, 1)
+        Thread.Sleep(20)
+
+        '1Fh,Bh
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HB0)
+        ' eccEn changes only bit 4 of the B0h value: 19h with ECC and 09h without.
+        If eccEn Then
+            clsDll.Op(23, &H19)
+            st = st & "19..."
+        Else
+            clsDll.Op(23, &H9)
+            st = st & "09..."
+        End If
+        clsDll.Op(10, 1)
+        Return True
+    End Function
+
+    Private Function SpiNandUnlock_ECCB008(ByVal smd As Integer, ByVal eccEn As Boolean) As Boolean
+        clsDll.Op(10, 1)
+        clsDll.Op(35, smd)
+        clsDll.Op(10, 0)
+
+        clsDll.Op(23, &HFF)
+        clsDll.Op(10, 1)
+        Thread.Sleep(10)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HA0)
+        clsDll.Op(23, &H0)
+        clsDll.Op(10, 1)
+        Thread.Sleep(20)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HB0)
+        ' eccEn changes only bit 4 of the B0h value: 18h with ECC and 08h without.
+        If eccEn Then
+            clsDll.Op(23, &H18)
+        Else
+            clsDll.Op(23, &H8)
+        End If
+
+        clsDll.Op(10, 1)
+        Return True
+    End Function
+
+    Private Function SpiNandUnlock_ECCB001(ByVal smd As Integer, ByVal eccEn As Boolean) As Boolean
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, smd)
+        clsDll.Op(10, 0)
+
+        clsDll.Op(23, &HFF)
+        clsDll.Op(10, 1)
+        Thread.Sleep(10)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HA0)
+        clsDll.Op(23, &H0)
+        clsDll.Op(10, 1)
+        Thread.Sleep(20)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HB0)
+        clsDll.Op(23, &H1)
+        clsDll.Op(10, 1)
+
+        Return True
+    End Function
+
+    Private Function SpiNandUnlock_ECC9010(ByVal smd As Integer, ByVal eccEn As Boolean) As Boolean
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, mRep.Md)
+        clsDll.Op(10, 0)
+
+        clsDll.Op(23, &HFF)
+        clsDll.Op(10, 1)
+        Thread.Sleep(10)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HA0)
+        clsDll.Op(23, &H0)
+        clsDll.Op(10, 1)
+        Thread.Sleep(20)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HB0)
+        clsDll.Op(23, &H1)
+        clsDll.Op(10, 1)
+        Thread.Sleep(20)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &H90)
+
+        ' Here the ECC choice goes to register 90h as 10h or 00h, after B0h has been set to 01h.
+        If eccEn Then
+            clsDll.Op(23, &H10)
+        Else
+            clsDll.Op(23, &H0)
+        End If
+        clsDll.Op(10, 1)
+
+        Return True
+    End Function
+    ''' <summary>
+    ''' SPI Set 1P
+    ''' </summary>
+    Private Function SpiSet1P() As Boolean
+
+        ' Devices whose type is not SPINAND are left untouched, and the function still reports
+        ' success.
+        If UCase(mDev.types) <> "SPINAND" Then
+            'Common
+            Return True
+        End If
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HB0)
+        clsDll.Op(23, &H0)
+        clsDll.Op(10, 1)
+        clsDll.Op(23, &HFF)
+
+        Thread.Sleep(10)
+        Return True
+
+    End Function
+    Private Function SpiSet1P(ByVal dat As Byte) As Boolean
+
+        If UCase(mDev.types) <> "SPINAND" Then
+            'Common
+            Return True
+        End If
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, mRep.Md)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H1F)
+        clsDll.Op(23, &HB0)
+        clsDll.Op(23, dat)
+        clsDll.Op(10, 1)
+        Thread.Sleep(20)
+        Return True
+
+    End Function
+
+    ''' <summary>
+    ''' SPI Read Bbm LUT
+    ''' </summary>
+    Private Function SpiReadBbmLut(ByVal adno As Integer, ByRef datLba() As Byte, ByRef datPba() As Byte) As Boolean
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, 2 ^ adno)
+        clsDll.Op(10, 0)
+
+        'Reset
+        clsDll.Op(23, &HFF)
+        clsDll.Op(10, 1)
+        Thread.Sleep(10)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &HA5)
+        clsDll.Op(23, &H0)
+
+        For i As Integer = 0 To datLba.Length - 1
+            datLba(i) = clsDll.Ip(22) And &HFF
+            datPba(i) = clsDll.Ip(22) And &HFF
+        Next
+
+
+        clsDll.Op(10, 1)
+
+        Return True
+
+    End Function
+
+    ''' <summary>
+    ''' SPI Read Register singel cs
+    ''' </summary>
+    Private Function SpiReadRegister(ByVal adNo As Integer, ByRef srd() As Byte) As Boolean
+
+        clsDll.Op(10, 1)
+        clsDll.Op(35, 2 ^ adNo)
+        clsDll.Op(10, 0)
+
+        clsDll.Op(23, &HFF)
+        clsDll.Op(10, 1)
+        Thread.Sleep(10)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H6)
+        clsDll.Op(10, 1)
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H5)
+        clsDll.Op(23, &HA0)
+        srd(0) = clsDll.Ip(22) And &HFF
+        clsDll.Op(10, 1)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H5)
+        clsDll.Op(23, &HB0)
+        srd(1) = clsDll.Ip(22) And &HFF
+        clsDll.Op(10, 1)
+
+        clsDll.Op(10, 0)
+        clsDll.Op(23, &H5)
+        clsDll.Op(23, &HC0)
+        srd(2) = clsDll.Ip(22) And &HFF
+        clsDll.Op(10, 1)
+
+        Return True
+
+    End Function
+
+
+#End Region
+
+
+#Region "LogFile"
+    Private Sub SaveLogSite(ByVal no As Integer, ByVal logtext As String)
+
+        Dim log As String
+        Dim ft As String
+        ' Month and day have no leading zero. Now is read again for the line stamp, so near
+        ' midnight the stamp can fall on a different day than the file name.
+        Dim st As String = System.DateTime.Now.Year.ToString + "-" + System.DateTime.Now.Month.ToString + "-" + System.DateTime.Now.Day.ToString
+
+        ft = mOpt.LogPath
+        ' An empty LogPath becomes "\", the root of the current drive.
+        If Right(ft, 1) <> "\" Then ft = ft & "\"
+        If Not Directory.Exists(ft) Then
+            Directory.CreateDirectory(ft)
+        End If
+        ' Site numbers in file names are 1-based, so no = 0 writes "Site1". Lines are appended,
+        ' and a new file starts each day.
+        log = ft & "Up848ProLog Site" & (no + 1).ToString + " " + st + ".log"
+        My.Computer.FileSystem.WriteAllText(log, System.DateTime.Now.ToString + ", " + logtext + vbCrLf, True)
+
+    End Sub
+    Private Sub SaveLogNormal(ByVal logtext As String)
+
+        Dim log As String
+        Dim ft As String
+        Dim st As String = System.DateTime.Now.Year.ToString + "-" + System.DateTime.Now.Month.ToString + "-" + System.DateTime.Now.Day.ToString
+
+        ft = mOpt.LogPath
+        If Right(ft, 1) <> "\" Then ft = ft & "\"
+        If Not Directory.Exists(ft) Then
+            Directory.CreateDirectory(ft)
+        End If
+        log = ft & "Up848ProLog Normal " + st + ".log"
+        My.Computer.FileSystem.WriteAllText(log, System.DateTime.Now.ToString + ", " + logtext + vbCrLf, True)
+
+    End Sub
+#End Region
+
+    Public Delegate Sub ReportFlashEventHandler(ByVal rep As String)
+
+End Class
+
+Public Class ClassApp
+    Inherits MarshalByRefObject
+
+    Public Event ReportApp(ByVal rep As String)
+
+    ''' <summary>
+    ''' Returning Nothing gives an unlimited remoting lease, so a remote proxy to this object does
+    ''' not expire while idle.
+    ''' </summary>
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    Private mDev As gDeviceStructure
+    Public Property Dev() As gDeviceStructure
+        Set(ByVal value As gDeviceStructure)
+            mDev = value
+            clsFlash.Dev = mDev
+        End Set
+        Get
+            Return mDev
+        End Get
+    End Property
+    Private mOpt As gOptionStructure
+    Public Property Opt() As gOptionStructure
+        Set(ByVal value As gOptionStructure)
+            mOpt = value
+            clsFlash.Opt = value
+        End Set
+        Get
+            Return mOpt
+        End Get
+    End Property
+    ''' <summary>
+    ''' Reads the copy held by clsFlash, which can differ from mOpt if clsFlash changed its options
+    ''' after the last set.
+    ''' </summary>
+    Public Function GetOpt(ByRef opt As gOptionStructure) As Boolean
+        Try
+            opt = clsFlash.Opt
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+    Public Property Ok() As Boolean
+        Set(ByVal value As Boolean)
+            clsFlash.Ok = value
+        End Set
+        Get
+            Return clsFlash.Ok
+        End Get
+    End Property
+    Public WriteOnly Property Cancel() As Boolean
+        Set(ByVal value As Boolean)
+            clsFlash.Cancel = value
+        End Set
+    End Property
+    Public ReadOnly Property GetCancel() As Boolean
+        Get
+            Return clsFlash.Cancel
+        End Get
+    End Property
+    Public WriteOnly Property RetryStartByAuto() As Integer
+        Set(ByVal value As Integer)
+            clsFlash.RetryStartByAuto = value
+        End Set
+    End Property
+    Public ReadOnly Property GetRetryStartByAuto() As Integer
+        Get
+            Return clsFlash.RetryStartByAuto
+        End Get
+    End Property
+
+    Public WriteOnly Property StartByAuto() As Integer
+        Set(ByVal value As Integer)
+            clsFlash.StartByAuto = value
+        End Set
+    End Property
+    Public ReadOnly Property GetStartByAuto() As Integer
+        Get
+            Return clsFlash.StartByAuto
+        End Get
+    End Property
+    Public WriteOnly Property RetryByAuto() As Integer
+        Set(ByVal value As Integer)
+            clsFlash.RetryByAuto = value
+        End Set
+    End Property
+    Public ReadOnly Property GetRetryByAuto() As Integer
+        Get
+            Return clsFlash.RetryByAuto
+        End Get
+    End Property
+
+    Public WriteOnly Property VerifyByAuto() As Integer
+        Set(ByVal value As Integer)
+            clsFlash.VerifyByAuto = value
+        End Set
+    End Property
+    Public ReadOnly Property GetVerifyByAuto() As Integer
+        Get
+            Return clsFlash.VerifyByAuto
+        End Get
+    End Property
+    Public WriteOnly Property StopByAuto() As Boolean
+        Set(ByVal value As Boolean)
+            clsFlash.StopByAuto = True
+        End Set
+    End Property
+    Public ReadOnly Property GetStopByAuto() As Boolean
+        Get
+            Return clsFlash.StopByAuto
+        End Get
+    End Property
+    Public WriteOnly Property ShowTouch() As Boolean
+        Set(ByVal value As Boolean)
+            clsFlash.ShowTouch = value
+        End Set
+    End Property
+
+    Public WriteOnly Property ReConnect() As Boolean
+        Set(ByVal value As Boolean)
+            clsFlash.ReConnect = value
+        End Set
+    End Property
+    Private WithEvents clsFlash As New ClassFlash
+    Private mAppIni As AppIniStructure
+    Private mAlreadyGetAppIni As Boolean = False
+    Public Function GetAppIni(ByVal force As Boolean) As Boolean
+        ' The flag is set before the read, so a failed read is not tried again unless force is
+        ' True.
+        If mAlreadyGetAppIni = False Or force = True Then
+            mAlreadyGetAppIni = True
+            ' Drops the last four characters of BufferPath before appending the INI path:
+            ' "D:\UP\Buff" gives "D:\UP\INI\SpiNAND_DB63_UID.ini". A BufferPath shorter than four
+            ' characters makes Left throw.
+            Dim fi As String = Left(mOpt.BufferPath, mOpt.BufferPath.Length - 4) & "\INI\SpiNAND_DB63_UID.ini"
+            Dim r As Boolean = ReadAppIni(False, mAppIni, mDev, mOpt, fi)
+            If r Then clsFlash.AppIni = mAppIni
+            Return r
+        Else
+            Return True
+        End If
+    End Function
+    Private mAlreadyGetDat As Boolean
+    Public Function GetDat(ByVal force As Boolean) As Boolean
+        ' The flag is set before loading, so a failed load is not repeated unless force is True.
+        If mAlreadyGetDat = False Or force = True Then
+            mAlreadyGetDat = True
+            Return clsFlash.GetDat()
+        Else
+            Return True
+        End If
+    End Function
+    Private mAlreadyGetDev As Boolean
+    Friend Function GetDev(ByVal force As Boolean) As Boolean
+        If mAlreadyGetDev = False Or force = True Then
+            mAlreadyGetDev = True
+            Dim r As Boolean = clsFlash.GetDev()
+            If r Then mDev = clsFlash.Dev
+            Return r
+        Else
+            Return False
+        End If
+    End Function
+    Private mAlreadyGetOpt As Boolean
+    Friend Function GetOpt(ByVal force As Boolean) As Boolean
+        If mAlreadyGetOpt = False Or force = True Then
+            mAlreadyGetOpt = True
+            Dim r As Boolean = clsFlash.GetOpt()
+            If r Then mOpt = clsFlash.Opt
+            Return r
+        Else
+            Return True
+        End If
+    End Function
+    ''' <summary>
+    ''' If ClassFlash raises ReportFlash from a job started by FlashDoWork, ReportApp fires on that
+    ''' worker thread. Form handlers must marshal to the UI thread before touching controls.
+    ''' </summary>
+    Private Sub ReportFlash(ByVal rep As String) Handles clsFlash.ReportFlash
+        RaiseEvent ReportApp(rep)
+    End Sub
+
+    ''' <summary>
+    ''' Returns True as soon as the thread starts, not when the job ends. Results arrive only
+    ''' through ReportApp. Each call starts its own thread on the same clsFlash, so a second job
+    ''' started while one runs shares its state.
+    ''' </summary>
+    Public Function FlashDoWork(ByVal oper As String) As Boolean
+
+        Dim trd As Thread
+        ' New threads are foreground threads by default, so a running job keeps the process alive
+        ' after the main form closes.
+        trd = New Thread(AddressOf ThreadDowork)
+        trd.Start(oper)
+        Return True
+
+    End Function
+
+    Public Sub ThreadDowork(ByVal oper As Object)
+
+        Dim mOper As String = oper
+        ' Oper is set before the Select, so even a "Cancel" request overwrites the operation name
+        ' of a job still running. Unknown names only set Oper.
+        clsFlash.Oper = mOper
+        ' With Option Compare Text these matches ignore case, so "checkid" runs CheckId.
+        Select Case mOper
+
+            Case "Cancel"
+                clsFlash.Cancel = True
+
+            Case "MassProgram"
+                clsFlash.MassProgram()
+
+            Case "AutoProgram"
+
+                clsFlash.AutoProgram()
+
+            Case "CheckId"
+                clsFlash.CheckId()
+
+            Case "ReadFlash"
+                clsFlash.ReadFlash()
+
+            Case "EraseFlash"
+                clsFlash.EraseFlash()
+
+            Case "BlankFlash"
+                clsFlash.BlankFlash()
+
+            Case "ProgramFlash"
+                clsFlash.ProgramFlash()
+
+            Case "VerifyFlash"
+                clsFlash.VerifyFlash()
+
+
+        End Select
+
+    End Sub
+
+    Public Delegate Sub VoidDelegate(ByVal rep As String)
+
+End Class
