@@ -298,7 +298,7 @@ Partial Friend Class ClassFlash
             If mAppIni.SkipBadBlockMode = 2 Then '市场上有可能有坏块，但只用前面 hy ST
                 res = ReadNandAllBlocks(True)  '读取所有数据
             Else
-                res = ReadNandSkipBadBlock()    '读取所有数据
+                res = ReadNandAllBlocks(True, True)    '读取所有数据
             End If
             If res Then                                                                  '读取故障或停止
                 ReDim mOpt.FileName(UBound(mDev.SizeNand))
@@ -319,7 +319,7 @@ Partial Friend Class ClassFlash
                 If mAppIni.SkipBadBlockMode = 2 Then  '市场上有可能有坏块，但只用前面 hy ST
                     res = VerifyNandAllBlocks(mAppIni.StopBySwapBits)    '校验
                 Else
-                    res = VerifyNandAfterRead()     '数据校验
+                    res = VerifyNand(mAppIni.AccessUserBlocks, True)     '数据校验
                 End If
             End If
 

@@ -24,7 +24,7 @@ Partial Class ClassFlash
     '-------------------------------------------------------------------------------
     'BadBlockCheck
     '-------------------------------------------------------------------------------
-    Private Function CheckNandBadBlockMdByPage0() As Boolean
+    Private Function BlankNand() As Boolean
         Dim prog, old_prog As Integer
         old_prog = -1
         ReportStart("检测坏块", "正在检测坏块" & CalcAdNo(mRep.Md) & " ......")
@@ -70,6 +70,13 @@ Partial Class ClassFlash
                         Report()
                     End If
                     md = mRep.Md
+                    For m = 0 To mDev.Md - 1
+                        bit = 2 ^ m
+                        If (md And bit) = 0 Then Continue For
+                        block_adr(m) = adr
+                        srcadr(m) = adr * block_size
+                        If mBBT(m * block_sum + adr) > 0 Then md = md And (&HFF - bit) : bbar(m).Add(Hex(adr))
+                    Next
                     Dim sb As Integer = mAppIni.SwBit
                     If mAppIni.StopBySwapBits Then sb = 0
                     res = clsDll.BlankNand(srcadr, block_size, page_size, md, mRep.Rmd, sb, mAppIni.SwByte)

@@ -7,8 +7,6 @@ Partial Friend Class ClassFlash
 
     '----Rd Parameter
 
-    Private Property clsDll As UP2013DLL.ClassDll
-
     ''' <summary>
     ''' Writes every chip-enable's buffer file to all adapters in mRep.Md, one partition at a time.
     ''' It returns False once no adapter is left, on a hard device error, on cancel or on an

@@ -7,8 +7,6 @@ Imports UP2013Module.ModuleDLL
 
 Partial Friend Class ClassFlash
 
-    Private Property clsDll As UP2013DLL.ClassDll
-
     Private Function WriteNandAllBadBlock() As Boolean
         Dim ChipNum As Integer = 0
         Dim Bw As Integer = mDev.BwNand(ChipNum)

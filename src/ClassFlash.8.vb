@@ -8,7 +8,11 @@ Partial Friend Class ClassFlash
     '
     '  SPI NAND FLASH
     '
-    Private Function ReadNandAllBlocks(ByVal CalcSum As Boolean) As Boolean
+    ''' <summary>
+    ''' With SkipBadBlock (skip modes 0 and 1) the chip's bad blocks in mBBT are passed over, so the
+    ''' buffer holds the good blocks back to back, the way WriteNand and VerifyNand place them.
+    ''' </summary>
+    Private Function ReadNandAllBlocks(ByVal CalcSum As Boolean, Optional ByVal SkipBadBlock As Boolean = False) As Boolean
         Dim AdNoDllCalled As ModuleDLL.gRes
         Dim Md As Integer
         Dim ad, adno As Integer
@@ -50,6 +54,7 @@ Partial Friend Class ClassFlash
         '
         Dim spi As Integer
         Dim prog0 As Integer
+        Dim chipBlock As Integer
         Dim fsBuf As FileStream
         '
         '
@@ -62,6 +67,7 @@ Partial Friend Class ClassFlash
         prog0 = 0
         '
         adno = mAppIni.AdNoOnce - 1
+        If adno < 0 Then adno = 0
         ' One-hot mask for the selected adapter from the 1-based AdNoOnce, e.g. AdNoOnce 3 gives
         ' adno 2 and Md 4. Results are checked against this bit in mRep.Rmd.
         Md = 2 ^ adno
@@ -114,6 +120,7 @@ Partial Friend Class ClassFlash
                 End If
                 '
                 sum0 = 0
+                chipBlock = pb
                 '
                 'Read Block data
                 '
@@ -128,9 +135,18 @@ Partial Friend Class ClassFlash
                     End If
                     '
                     start0 = block * blockSize
+                    start1 = start0
+                    If SkipBadBlock Then
+                        Do While chipBlock <= pz AndAlso mBBT(adno * blockBufferSize + chipBlock) > 0
+                            chipBlock += 1
+                        Loop
+                        If chipBlock > pz Then Exit For
+                        start1 = chipBlock * blockSize
+                        chipBlock += 1
+                    End If
                     '
                     ReDim buffer(blockSize - 1)
-                    AdNoDllCalled = clsDll.ReadNand(buffer, start0, blockSize, PageSize, Md, mRep.Rmd)
+                    AdNoDllCalled = clsDll.ReadNand(buffer, start1, blockSize, PageSize, Md, mRep.Rmd)
                     '
                     If (isCancel(AdNoDllCalled, "ECM031")) Then
                         ' The address is shown in bus words: the byte offset divided by bw \ 8.
@@ -201,7 +217,7 @@ Partial Friend Class ClassFlash
                     '
                     mass(massCount) = start0
                     massSeq(massCount) = block
-                    massAdd(massCount) = start0
+                    massAdd(massCount) = start1
                     massSize(massCount) = blockSize
                     massSum(massCount) = sum
                     '
@@ -326,6 +342,7 @@ Partial Friend Class ClassFlash
         '
         prog0 = 0
         xxi = mAppIni.AdNoOnce - 1
+        If xxi < 0 Then xxi = 0
         Md = 2 ^ xxi
         Dim timeoutFilter As Integer = mOpt.PulseNand * mDev.SizeNandBlock(0) \ 20000 + 3000
         AdNoDllCalled = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeoutFilter)

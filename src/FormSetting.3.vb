@@ -32,7 +32,7 @@ Partial Public Class FormSetting
         Set(ByVal Value As UP2013Module.ModuleDLL.gOptionStructure)
             mOpt = Value
             mLanguage = mOpt.Language
-            mAppIniFileName = Left(mOpt.BufferPath, mOpt.BufferPath.Length - 4) & "\INI\SpiNAND_DB63_UID.ini"
+            mAppIniFileName = Strings.Left(mOpt.BufferPath, mOpt.BufferPath.Length - 4) & "\INI\SpiNAND_DB63_UID.ini"
             mRep.AppId = mOpt.AppId
             mRep.MdNc = mOpt.MdNc(mRep.AppId)
             ReDim mRep.Res(15)
@@ -111,6 +111,19 @@ Partial Public Class FormSetting
         mRep.Oper = "SaveLogNormalMass"
         Report()
     End Sub
+
+    ''' <summary>
+    ''' Msg(info) shows a message; Msg(info, title, question) asks and returns True on [Yes].
+    ''' </summary>
+    Private Function Msg(ByVal info As String, Optional ByVal title As String = mAppName, Optional ByVal question As String = "") As Boolean
+        frmMsg = New FormMsgBox
+        frmMsg.Text = title
+        frmMsg.Info = info & If(question = "", "", vbCrLf & vbCrLf & question)
+        frmMsg.Lock = (question = "")
+        frmMsg.ListVisible = False
+        frmMsg.ShowDialog(Me)
+        Return frmMsg.Yes
+    End Function
 
     Public Sub UpdateAppDevOpt()
         Try
@@ -199,11 +212,11 @@ Partial Public Class FormSetting
             Return "FileNand848Pro//Option848Pro//Edit848Pro//Select848Pro//Touch848Pro"
         End Get
     End Property
-    Private Sub FormSetting_Activated(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub FormSetting_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
         mFormCloseType = ""
     End Sub
 
-    Private Sub FormSetting_Closed(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub FormSetting_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Closed
         Dim info As String
         info = Lang("关闭窗口", "Closed window") & " [" & Me.Text & "] "
         If mFormCloseType = "Ok" Then
@@ -219,6 +232,34 @@ Partial Public Class FormSetting
         mRep.Info = info
         mRep.Color = gColor.Red
         Report()
+    End Sub
+
+    Private Sub FormSetting_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        InitReport()
+        ReadAppIni(False, mAppIni, mDev, mOpt, mAppIniFileName)
+        DisplayAppIni()
+        DisplayAppControl()
+    End Sub
+
+    Private Sub ButtonOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonOk.Click
+        If CheckAppIni() = False Then Exit Sub
+        SaveAppIni()
+        WriteAppIni(mAppIni, mAppIniFileName)
+        mOk = True
+        mFormCloseType = "Ok"
+        ReportSetting()
+        Me.Close()
+    End Sub
+
+    Private Sub ButtonCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonCancel.Click
+        mOk = False
+        mFormCloseType = "Cancel"
+        Me.Close()
+    End Sub
+
+    Private Sub ButtonDefault_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonDefault.Click
+        ReadAppIni(True, mAppIni, mDev, mOpt, mAppIniFileName)
+        DisplayAppIni()
     End Sub
 
 End Class

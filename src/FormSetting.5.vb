@@ -308,6 +308,30 @@ Partial Public Class FormSetting
         End If
         mBusy = False
     End Sub
+    Private Sub ButtonReProgramSetting_Click(sender As Object, e As EventArgs) Handles ButtonReProgramSetting.Click
+        Dim warning As String
+        If mBusy Then Exit Sub
+        mBusy = True
+        warning = "选择【" & Me.ButtonReProgramSetting.Text & "】，后续的烧录将按照已有数据芯片(旧料)烧录设置进行：选择了〖查空>非空后擦除〗操作。" & vbCrLf
+        warning = warning & "    注意：如果需要烧录全新芯片，请选择【" & Me.ButtonNewProgramSetting.Text & "】！"
+        Beep()
+        If Msg(warning, "警告！", "是否继续？") Then
+            ReportAlarm(warning)
+            Me.CheckBoxCheckId.Checked = True
+            Me.CheckBoxCheckBadBlock.Checked = True
+            Me.CheckBoxBlank.Checked = True
+            ' Blank with erase is the re-program preset: a chip holding data is erased first.
+            Me.RadioButtonBlankErase.Checked = True
+            Me.CheckBoxErase.Checked = False
+            Me.CheckBoxProgram.Checked = True
+            Me.CheckBoxVerify.Checked = True
+            Me.TabControlAlgo.SelectTab(Me.TabPageAuto)
+        End If
+        mBusy = False
+    End Sub
+    Private Sub ButtonSwBitBySetting_Click(sender As Object, e As EventArgs) Handles ButtonSwBitBySetting.Click
+        Me.ComboSwBit.Text = "0"
+    End Sub
     Private Sub CheckBoxEraseCheckBadBlock_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxEraseCheckBadBlock.CheckedChanged
         If mBusy Then Exit Sub
         mBusy = True

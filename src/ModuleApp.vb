@@ -8,6 +8,8 @@ Imports UP2013Module
 Module ModuleApp
     Public Const gcAppName As String = "SpiNAND_DB63_UID"
     Public Const gcAppVersion As String = "V3.1.08.20"
+    ' The program's folder, which holds the DAT\*.DAT edition marker files.
+    Public ReadOnly gcBasePath As String = My.Application.Info.DirectoryPath
 
     Public Enum gUserName
         UpUser = 0
@@ -19,6 +21,7 @@ Module ModuleApp
         GaldetraSz = 6
         ProTeltaFen = 7
         GaldetraLanralin = 8
+        GaldetraAoc = 9
 
     End Enum
     ''' <summary>
