@@ -237,7 +237,7 @@ Partial Friend Class ClassFlash
                     Next
                     par = "ReadNand"
                     pars(0) = mDev.Manu & "," & mDev.Device & "," & par & "," & massCount.ToString & "," & Hex(sum0)
-                    File.WriteAllLines(mOpt.BufferPath & "\buffer" & spi.ToString & ".par", pars)
+                    File.WriteAllLines(mOpt.BufferPath & "\Buffer" & spi.ToString & ".par", pars)
                 End If
                 '
                 mOpt.ChecksumValue(spi) = HexCheckSum(spi, sum0)
@@ -795,7 +795,7 @@ Partial Friend Class ClassFlash
         '
         For xi = 0 To mDev.SizeNand.Length - 1
             st(xi) = mDev.SizeNand(xi)
-            fs = New FileStream(mOpt.BufferPath & "\buffer" & xi.ToString & ".buf", FileMode.OpenOrCreate, FileAccess.Write)
+            fs = New FileStream(mOpt.BufferPath & "\Buffer" & xi.ToString & ".buf", FileMode.OpenOrCreate, FileAccess.Write)
             Try
                 ' Truncating first, then extending, leaves the file exactly SizeNand bytes long. A
                 ' failure here is reported as lack of disk space.

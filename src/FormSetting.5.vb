@@ -405,7 +405,7 @@ Partial Public Class FormSetting
     Private Sub TextBoxBadBlockMarkPage_TextChanged(sender As Object, e As EventArgs) Handles TextBoxBadBlockMarkPage.TextChanged
         Dim value As Integer, count As Integer
         Dim spareOffset As String
-        If mBusy Then Exit Sub
+        If mBusy Or mDev.SizeNandBlock Is Nothing Then Exit Sub
         mBusy = True
         spareOffset = Me.TextBoxBadBlockMarkPage.Text.Trim
         If spareOffset <> "" Then

@@ -17,16 +17,19 @@ Friend Class Rig
     Public ReadOnly Reports As New List(Of String)
     Public Const BlockSize As Integer = 131072
 
-    Public Sub New(Optional ByVal sockets As Integer = 2)
+    Public Sub New()
         For Each folder As String In {"BUF", "INI", "LOG"}
             Directory.CreateDirectory(Path.Combine(Work, folder))
         Next
-        Dev.Md = sockets
         Opt = New gOptionStructure With {.BufferPath = Path.Combine(Work, "BUF"), .LogPath = Path.Combine(Work, "LOG"),
             .Language = "English", .MdNc = New Integer(7) {}, .SelectArea = {True, False, False, False, False}}
         For s As Integer = 0 To 7
             ClassDll.TakeChip(s)
         Next
+    End Sub
+
+    Public Sub Dispose()
+        Directory.Delete(Work, True)
     End Sub
 
     ''' <summary>Creates the ClassApp as the main program does: Dev, Opt, then GetAppIni.</summary>
@@ -103,6 +106,10 @@ Friend Class Rig
     Public Shared Function Results(ByVal reports() As String, ByVal oper As String) As Integer()
         Dim rep As String = reports.Last(Function(r) Field(r, 1) = oper)
         Return Field(rep, 2).Split({"++"}, StringSplitOptions.None).Take(8).Select(Function(s) CInt(s)).ToArray()
+    End Function
+
+    Public Shared Function Block(ByVal data() As Byte, ByVal b As Integer) As Byte()
+        Return data.Skip(b * BlockSize).Take(BlockSize).ToArray()
     End Function
 
     Public Shared Function Field(ByVal rep As String, ByVal index As Integer) As String
