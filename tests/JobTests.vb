@@ -5,13 +5,7 @@ Imports Xunit
 ''' <summary>Each ClassApp job once, on the stand-in device, as the main program starts it.</summary>
 <Collection("device")>
 Public Class JobTests
-    Implements IDisposable
-
-    Private ReadOnly rig As New Rig()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        rig.Dispose()
-    End Sub
+    Inherits RigTests
 
     <Fact>
     Public Sub CheckIdFindsBothChipsAndTheEmptySocket()

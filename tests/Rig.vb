@@ -116,3 +116,14 @@ Friend Class Rig
         Return rep.Split({"//"}, StringSplitOptions.None)(index)
     End Function
 End Class
+
+''' <summary>A test class with a fresh rig per test, its work folder removed afterwards.</summary>
+Public MustInherit Class RigTests
+    Implements IDisposable
+
+    Friend ReadOnly rig As New Rig()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        rig.Dispose()
+    End Sub
+End Class

@@ -5,13 +5,7 @@ Imports Xunit
 ''' <summary>The rules the jobs rest on: ID match, bad-block limits, partitions, disabled sockets, swap bits.</summary>
 <Collection("device")>
 Public Class RuleTests
-    Implements IDisposable
-
-    Private ReadOnly rig As New Rig()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        rig.Dispose()
-    End Sub
+    Inherits RigTests
 
     <Fact>
     Public Sub AnIdThatDiffersFromTheDeviceFailsThatSocket()
