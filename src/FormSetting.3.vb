@@ -120,7 +120,6 @@ Partial Public Class FormSetting
         frmMsg.Text = title
         frmMsg.Info = info & If(question = "", "", vbCrLf & vbCrLf & question)
         frmMsg.Lock = (question = "")
-        frmMsg.ListVisible = False
         frmMsg.ShowDialog(Me)
         Return frmMsg.Yes
     End Function
