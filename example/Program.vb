@@ -7,7 +7,8 @@ Imports UP2013Module.ModuleDLL
 ''' ClassApp.FlashDoWork's jobs or Setting:ShowType (opens FormSetting for that ShowType).
 ''' </summary>
 Module Program
-    Private ReadOnly Stops As New SemaphoreSlim(0)
+    ' The reports of the running job.
+    Private ReadOnly Reports As New List(Of String)
 
     Function Main(ByVal args() As String) As Integer
         If args.Length < 2 Then
@@ -42,7 +43,9 @@ Module Program
         app.Opt = opt
         app.GetAppIni(False)
 
-        For Each job As String In args.Skip(2)
+        Dim jobs() As String = args.Skip(2).ToArray()
+        For i As Integer = 0 To jobs.Length - 1
+            Dim job As String = jobs(i)
             If job.StartsWith("Setting:") Then
                 Dim form As New GALNEVIA.FormSetting
                 AddHandler form.ReportApp, AddressOf Print
@@ -52,14 +55,25 @@ Module Program
                 form.ShowType = job.Substring(8)
                 form.ShowDialog()
                 If form.Ok Then app.GetAppIni(True)
+            ElseIf job = "Cancel" Then
+                ' Cancel acts on the job before it (below); on its own it only sets the flag and reports nothing.
+                If i = 0 OrElse jobs(i - 1).StartsWith("Setting:") OrElse jobs(i - 1) = "Cancel" Then app.FlashDoWork(job)
             Else
-                ' A job ends with its StopProgram report; MassProgram runs until Cancel stops it.
+                SyncLock Reports
+                    Reports.Clear()
+                End SyncLock
                 app.FlashDoWork(job)
-                Stops.Wait()
-                If job = "MassProgram" Then
+                If i + 1 < jobs.Length AndAlso jobs(i + 1) = "Cancel" Then
+                    ' The job clears its cancel flags just after its StartProgram report: Cancel waits for the next one.
+                    WaitFor(Function(r) r.SkipWhile(Function(x) Oper(x) <> "StartProgram").Any(Function(x) Oper(x) <> "StartProgram"))
                     app.FlashDoWork("Cancel")
-                    Stops.Wait()
+                ElseIf job = "MassProgram" Then
+                    ' MassProgram runs until Cancel stops it: here after its first pass.
+                    WaitFor(Function(r) r.Exists(Function(x) Oper(x) = "StopProgram"))
+                    app.FlashDoWork("Cancel")
                 End If
+                ' A job ends with its StopProgram report, MassProgram with 停止量产.
+                WaitFor(Function(r) r.Exists(Function(x) If(job = "MassProgram", Field(x, 8) = "停止量产", Oper(x) = "StopProgram")))
                 Thread.Sleep(500)
             End If
         Next
@@ -67,9 +81,27 @@ Module Program
     End Function
 
     Private Sub Print(ByVal rep As String)
-        SyncLock Stops
+        SyncLock Reports
             Console.WriteLine(rep)
+            Reports.Add(rep)
+            Monitor.PulseAll(Reports)
         End SyncLock
-        If rep.Split({"//"}, StringSplitOptions.None)(1) = "StopProgram" Then Stops.Release()
     End Sub
+
+    ''' <summary>Waits until the reports of the running job pass the test.</summary>
+    Private Sub WaitFor(ByVal test As Predicate(Of List(Of String)))
+        SyncLock Reports
+            Do Until test(Reports)
+                Monitor.Wait(Reports)
+            Loop
+        End SyncLock
+    End Sub
+
+    Private Function Field(ByVal rep As String, ByVal index As Integer) As String
+        Return rep.Split({"//"}, StringSplitOptions.None)(index)
+    End Function
+
+    Private Function Oper(ByVal rep As String) As String
+        Return Field(rep, 1)
+    End Function
 End Module

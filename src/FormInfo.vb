@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A small message form: Info is shown in a read-only box (and line by line in a list when
 ''' ListVisible); [Yes] or [OK] closes it, and Yes / Ok tell which was pressed. Lock leaves only
-''' [OK], for a message that allows no choice.
+''' [OK], for a message that allows no choice; without it [OK] reads [No].
 ''' </summary>
 Public Class FormInfo
     Inherits System.Windows.Forms.Form
@@ -38,6 +38,7 @@ Public Class FormInfo
     Public WriteOnly Property Lock As Boolean
         Set(ByVal value As Boolean)
             ButtonYes.Visible = Not value
+            ButtonOk.Text = If(value, "确定(&O)", "否(&N)")
         End Set
     End Property
 

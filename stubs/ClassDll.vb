@@ -4,7 +4,7 @@
 ' erased = FF), its ID, feature registers A0/B0/C0 and factory bad blocks. The bulk calls really
 ' read, program (AND), verify, blank-check and erase those bytes; Op/Ip speak the SPI byte
 ' protocol for reset, read ID, write enable, get/set feature and the bad-block LUT. Power, LEDs,
-' beeper and touch checks have nothing to drive and just succeed.
+' beeper and touch checks have nothing to drive and just succeed (a touch reading takes 5 ms).
 ' The chips are one Shared store for the process (the plug-in makes its own ClassDll instances).
 ' UP2013DLL_SOCKETS (read once), e.g. "0:5;1": chips in socket 0 (bad block 5) and socket 1 only.
 ' Unset or empty: a chip without bad blocks in every socket.
@@ -421,6 +421,8 @@ Namespace UP2013DLL
         End Sub
 
         Public Function CheckTouch(ByRef ts As String, ByRef touchOk As Integer, ByVal x As Object) As gRes
+            ' Like the device's round trip, a touch reading takes a few milliseconds.
+            Threading.Thread.Sleep(5)
             touchOk = 0
             SyncLock sLock
                 Ready()

@@ -16,7 +16,7 @@ Public Class FormSettingTests
     Private ReadOnly rig As New Rig()
     Private ReadOnly Reports As New List(Of String)
     Private ReadOnly Answers As New Queue(Of Boolean)
-    ''' <summary>Title and text of each message box answered, in order.</summary>
+    ''' <summary>Title, text and buttons of each message box answered, in order.</summary>
     Private ReadOnly Shown As New List(Of String)
     Private ReadOnly Seen As New HashSet(Of Form)
     Private WithEvents Ticker As New Timer With {.Interval = 50}
@@ -48,7 +48,7 @@ Public Class FormSettingTests
         Return Dialog
     End Function
 
-    ''' <summary>The next message box is answered [Yes] (yes) or [OK] (no, or just closing a message).</summary>
+    ''' <summary>The next message box is answered [Yes] (yes) or its other button ([No], or [OK] closing a message).</summary>
     Private Sub Answer(ByVal ParamArray yes() As Boolean)
         For Each y As Boolean In yes
             Answers.Enqueue(y)
@@ -60,7 +60,8 @@ Public Class FormSettingTests
         Dim box As Form = Application.OpenForms.OfType(Of GALNEVIA.FormInfo)().FirstOrDefault(Function(f) f.Visible And Not Seen.Contains(f))
         If box Is Nothing Then Exit Sub
         Seen.Add(box)
-        Shown.Add(box.Text & ": " & box.Controls.OfType(Of TextBox)().First().Text)
+        Shown.Add(box.Text & ": " & box.Controls.OfType(Of TextBox)().First().Text & " " &
+                  String.Join(" ", box.Controls.Find("ButtonOk", True).Concat(box.Controls.Find("ButtonYes", True)).Where(Function(b) b.Visible).Select(Function(b) "[" & b.Text & "]")))
         Dim yes As Boolean = Answers.Count > 0 AndAlso Answers.Dequeue()
         DirectCast(box.Controls.Find(If(yes, "ButtonYes", "ButtonOk"), True)(0), Button).PerformClick()
     End Sub
@@ -141,6 +142,7 @@ Public Class FormSettingTests
         Click("ButtonOk")
         Assert.StartsWith("警告", Shown.Last())
         Assert.Contains("(0~63)", Shown.Last())
+        Assert.EndsWith("... [确定(&O)]", Shown.Last())
         Assert.False(Dialog.Ok)
         Assert.True(Dialog.Visible)
         Assert.Equal(3, Shown.Count)
@@ -219,7 +221,7 @@ Public Class FormSettingTests
         Dim before As String = Flow()
         Answer(False)
         Click("ButtonNewProgramSetting")
-        Assert.Single(Shown)
+        Assert.EndsWith("是否继续？ [否(&N)] [是(&Y)]", Assert.Single(Shown))
         Assert.Equal(before, Flow())
     End Sub
 
