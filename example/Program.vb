@@ -44,8 +44,10 @@ Module Program
         app.GetAppIni(False)
 
         Dim jobs() As String = args.Skip(2).ToArray()
-        For i As Integer = 0 To jobs.Length - 1
-            Dim job As String = jobs(i)
+        Dim nextArg As Integer = 0
+        Do While nextArg < jobs.Length
+            Dim job As String = jobs(nextArg)
+            nextArg += 1
             If job.StartsWith("Setting:") Then
                 Dim form As New GALNEVIA.FormSetting
                 AddHandler form.ReportApp, AddressOf Print
@@ -56,14 +58,15 @@ Module Program
                 form.ShowDialog()
                 If form.Ok Then app.GetAppIni(True)
             ElseIf job = "Cancel" Then
-                ' Cancel acts on the job before it (below); on its own it only sets the flag and reports nothing.
-                If i = 0 OrElse jobs(i - 1).StartsWith("Setting:") OrElse jobs(i - 1) = "Cancel" Then app.FlashDoWork(job)
+                ' A Cancel that follows no job (a job takes the one after it, below) only sets the flag and reports nothing.
+                app.FlashDoWork(job)
             Else
                 SyncLock Reports
                     Reports.Clear()
                 End SyncLock
                 app.FlashDoWork(job)
-                If i + 1 < jobs.Length AndAlso jobs(i + 1) = "Cancel" Then
+                If nextArg < jobs.Length AndAlso jobs(nextArg) = "Cancel" Then
+                    nextArg += 1
                     ' The job clears its cancel flags just after its StartProgram report: Cancel waits for the next one.
                     WaitFor(Function(r) r.SkipWhile(Function(x) Oper(x) <> "StartProgram").Any(Function(x) Oper(x) <> "StartProgram"))
                     app.FlashDoWork("Cancel")
@@ -76,7 +79,7 @@ Module Program
                 WaitFor(Function(r) r.Exists(Function(x) If(job = "MassProgram", Field(x, 8) = "停止量产", Oper(x) = "StopProgram")))
                 Thread.Sleep(500)
             End If
-        Next
+        Loop
         Return 0
     End Function
 
