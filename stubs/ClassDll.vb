@@ -120,13 +120,16 @@ Namespace UP2013DLL
         End Sub
 
         Private Shared Function BlockArray(ByVal c As Chip, ByVal ce As Integer, ByVal block As Long, ByVal bytes As Integer) As Byte()
-            Dim key As Long = ce * &H100000000L + block
             Dim arr As Byte() = Nothing
-            If Not c.Blocks.TryGetValue(key, arr) Then
+            If Not c.Blocks.TryGetValue(Key(ce, block), arr) Then
                 arr = Erased(bytes)
-                c.Blocks(key) = arr
+                c.Blocks(Key(ce, block)) = arr
             End If
             Return arr
+        End Function
+
+        Private Shared Function Key(ByVal ce As Integer, ByVal block As Long) As Long
+            Return ce * &H100000000L + block
         End Function
 
         Private Shared Function Erased(ByVal bytes As Integer) As Byte()
@@ -163,7 +166,7 @@ Namespace UP2013DLL
                         arr(start + i) = arr(start + i) And buf(k + i)
                     Next
                 Else
-                    c.Blocks.TryGetValue(ce * &H100000000L + page \ ppb, arr)
+                    c.Blocks.TryGetValue(Key(ce, page \ ppb), arr)
                     If arr IsNot Nothing AndAlso m > 0 Then Array.Copy(arr, start, buf, k, m) Else m = 0
                     For i As Integer = m To n - 1
                         buf(k + i) = &HFF
@@ -355,7 +358,7 @@ Namespace UP2013DLL
                     For i As Integer = 0 To 7
                         Dim c As Chip = ChipAt(i, md And eraseMask(j))
                         If c Is Nothing OrElse blk < 0 OrElse blk >= blocks OrElse IsBad(c, sCe, blk) Then Continue For
-                        c.Blocks.Remove(sCe * &H100000000L + blk)
+                        c.Blocks.Remove(Key(sCe, blk))
                         ok = ok Or (1 << i)
                     Next
                     status(j) = CByte(ok)
