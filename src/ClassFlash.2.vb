@@ -178,7 +178,7 @@ Partial Friend Class ClassFlash
         If mMdErrorByCid > 0 Then
             For i = 0 To 7
                 m = 2 ^ i
-                If (mRep.Md And mRep.MdNc) > 0 Then Continue For
+                If (mRep.MdNc And m) > 0 Then Continue For
 
                 ' Each mask gets its own report, so a socket can show OK in one and error in
                 ' another.
@@ -195,7 +195,7 @@ Partial Friend Class ClassFlash
         If mMdErrorByOtp > 0 Then
             For i = 0 To 7
                 m = 2 ^ i
-                If (mRep.Md And mRep.MdNc) > 0 Then Continue For
+                If (mRep.MdNc And m) > 0 Then Continue For
                 If ((mMdErrorByOtp) And m) > 0 Then
                     mRep.Res(i) = UP2013Module.ModuleDLL.gRes.gError
                 Else
@@ -209,7 +209,7 @@ Partial Friend Class ClassFlash
         If mMdErrorByBlank > 0 Then
             For i = 0 To 7
                 m = 2 ^ i
-                If (mRep.Md And mRep.MdNc) > 0 Then Continue For
+                If (mRep.MdNc And m) > 0 Then Continue For
                 If ((mMdErrorByBlank) And m) > 0 Then
                     mRep.Res(i) = UP2013Module.ModuleDLL.gRes.gError
                 Else
@@ -340,7 +340,7 @@ Partial Friend Class ClassFlash
     End Function
 
     Public Function CheckTouchLast(power As Boolean) As Boolean
-        If PowerOn(False) = False Then
+        If PowerOn(power) = False Then
             mRep.Md = 0
             ReportError("检查错误", "检查器件接触错误(ETL04)")
             Return False
@@ -663,7 +663,7 @@ Partial Friend Class ClassFlash
 
             Else
                 If mOpt.StartByWait And mOpt.StartByWaitTimes = 0 Then
-                    If Not mCancel Then
+                    If mCancel Then
                         mRep.Md = 0
                         Return False
                     End If

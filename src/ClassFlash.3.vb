@@ -125,10 +125,10 @@ Partial Friend Class ClassFlash
         res = AutoStart()
         ' The part table is needed only when data will be written or compared.
         If res And (mAppIni.Program Or mAppIni.Verify) Then res = LoadPartTable() '单片编程模式
-        If res Then AutoRun()
+        If res Then res = AutoRun()
 
-        ' StopProgram always runs here and ends the session with the result of AutoStart or
-        ' LoadPartTable.
+        ' StopProgram always runs here and ends the session with the result of AutoStart,
+        ' LoadPartTable or AutoRun.
         StopProgram(res)
     End Sub
 
@@ -560,9 +560,11 @@ Partial Friend Class ClassFlash
         res = StartProgram(0, False)
         If res Then res = CheckIdNand(mAppIni.StopByIdOnce)
         If res And mAppIni.CheckBadBlockOnce Then
-            res = CheckNandBadBlock()
-        Else
-            res = CheckNandBadBlockMd()
+            If mAppIni.CheckBadBlockOnceByOne Then
+                res = CheckNandBadBlock()
+            Else
+                res = CheckNandBadBlockMd()
+            End If
         End If
         StopProgram(res)
         If res Then

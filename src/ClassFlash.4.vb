@@ -116,6 +116,7 @@ Partial Friend Class ClassFlash
                     Else
                         ReportAlarm("适配器#" & (a + 1).ToString & ": 检查到器件 MID=" & Maf0(a) & "h, DID=" & Dev0(a) & "h.")
                         mIdm(a) = Maf0(a) : mIdv(a) = Dev0(a)
+                        Exit For
                     End If
                 Else
                     ' Only as many hex digits as the database ID has are compared. For example,
@@ -500,8 +501,8 @@ Partial Friend Class ClassFlash
 
                         ' For example, block 5 with a 135168-byte block, 2112-byte pages and 64
                         ' pages per block gives 675840+133056 = 808896.
-                        MainData1 = (StartBad + Block) * NandBlockSize + PapgeSize * (NandPageSumPerBlock - 1)
-                        gr = clsDll.ReadNand(valLastPage, MainData1, PapgeSize * 8, PapgeSize, md, mRep.Rmd)
+                        MainData1 = CLng(StartBad + Block) * NandBlockSize + PapgeSize * (NandPageSumPerBlock - 1)
+                        If gr = gRes.Pass Then gr = clsDll.ReadNand(valLastPage, MainData1, PapgeSize * 8, PapgeSize, md, mRep.Rmd)
 
                         If valLastPage(MainSize) <> &HFF Then
                             blockBadLast = 1

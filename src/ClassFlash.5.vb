@@ -394,7 +394,7 @@ Partial Class ClassFlash
                     clsDll.SetMd(bit)
                     clsDll.op(&H14, 2 ^ pd)
                     For Each li In bb
-                        bbdata(m) = CLng(li * wf_page_num)
+                        bbdata(m) = CLng(li) * wf_page_num
                         res = clsDll.WriteNand(wf_data, bbdata, wf_page_num, wf_page_size, bit, mRep.Rmd)
                         ReportAlarm("适配器#" & (m + 1).ToString & ": 坏块 " & li.ToString & " (" & _
                                      Hex(li) & "h), Addr=" & Hex(bbdata(m)) & "h")

@@ -111,7 +111,7 @@ Partial Friend Class ClassFlash
                             chipBlock(i) = partStart
                             ' Chip addresses are byte addresses: block number times block size in
                             ' bytes.
-                            chipAddr(i) = partStart * blockSize
+                            chipAddr(i) = CLng(partStart) * blockSize
                         Next
                         nextBlock = True
                         Do
@@ -134,7 +134,7 @@ Partial Friend Class ClassFlash
                                     bit = CInt(2 ^ i)
                                     If (workMd And bit) = 0 Then Continue For
                                     blk = CInt(chipBlock(i))
-                                    chipAddr(i) = blk * blockSize
+                                    chipAddr(i) = CLng(blk) * blockSize
                                     ' mBBT is flat, adapter-major: entry i * blockSum + blk, where
                                     ' nonzero means bad.
                                     If mBBT(i * blockSum + blk) > 0 Then
@@ -160,7 +160,7 @@ Partial Friend Class ClassFlash
                                     For blk = CInt(chipBlock(i)) To partEnd
                                         If mBBT(i * blockSum + blk) = 0 Then
                                             chipBlock(i) = blk
-                                            chipAddr(i) = blk * blockSize
+                                            chipAddr(i) = CLng(blk) * blockSize
                                             Exit For
                                         End If
                                         badCount(i) += 1
@@ -173,9 +173,9 @@ Partial Friend Class ClassFlash
                                         If badList(i).Count = 3 Then ReportAlarm("适配器#" & (i + 1).ToString() & ": 跳过坏块, 在块 " & badList(i)(0).ToString() & "h," & badList(i)(1).ToString() & "h," & badList(i)(2).ToString() & "h...")
                                         ' badList holds every bad block this chip has had in
                                         ' earlier partitions as well, while badCount restarts each
-                                        ' partition. The limit is checked against the list, and
-                                        ' the message shows both as list/count.
-                                        If badList(i).Count > badMax Then
+                                        ' partition. The limit is checked against this partition's
+                                        ' count, and the message shows both as list/count.
+                                        If badCount(i) > badMax Then
                                             ' Clearing the bit in mRep.Md drops the adapter for
                                             ' the rest of the run, not just this block. 255 - bit
                                             ' also clears any bit above 7, so masks carry at most
@@ -273,7 +273,7 @@ Partial Friend Class ClassFlash
                                                 fs.Close()
                                                 Return False
                                             End If
-                                            workMd = workMd And (255 - bit)
+                                            workMd = workMd And (255 - CInt(2 ^ i))
                                             If workMd = 0 Then Exit Do
                                         End If
                                     Next
@@ -286,7 +286,7 @@ Partial Friend Class ClassFlash
                                 ' The chip's data starts at bufBlock * blockSize in its own buffer
                                 ' file. mRep.Rmd comes back with a bit set for each adapter that
                                 ' took the block.
-                                res = clsDll.WriteNand(fs, bufBlock * blockSize, chipAddr, blockSize, pageSize, workMd, mRep.Rmd)
+                                res = clsDll.WriteNand(fs, CLng(bufBlock) * blockSize, chipAddr, blockSize, pageSize, workMd, mRep.Rmd)
                                 If isCancel(res, "ECM022") Then
                                     fs.Close()
                                     Return False
@@ -329,14 +329,14 @@ Partial Friend Class ClassFlash
                                                 fs.Close()
                                                 Return False
                                             End If
-                                            workMd = workMd And (255 - bit)
+                                            workMd = workMd And (255 - CInt(2 ^ i))
                                             If workMd = 0 Then Exit Do
                                         End If
                                     Next
                                     Continue Do
                                 End If
 
-                                bufOffset = bufBlock * blockBytes
+                                bufOffset = CLng(bufBlock) * blockBytes
                                 ' Only the main bytes of each page are gathered into one buffer,
                                 ' so the spare bytes, where the chip's internal ECC is written,
                                 ' are left out of the compare.
@@ -383,7 +383,7 @@ Partial Friend Class ClassFlash
                                             fs.Close()
                                             Return False
                                         End If
-                                        workMd = workMd And (255 - bit)
+                                        workMd = workMd And (255 - CInt(2 ^ i))
                                         If workMd = 0 Then Exit Do
                                     End If
                                 Next

@@ -47,7 +47,10 @@ Partial Friend Class ClassFlash
                 End If
             Next
         Next
-        If FailMd = 0 Then Return True '没有坏块，不用标记
+        If FailMd = 0 Then '没有坏块，不用标记
+            If mDev.SizeNandSpare(ChipNum) = 0 Then Call SpiNandUnlock(mRep.Md, True)
+            Return True
+        End If
 
         Call ReportStart(Lang("正在校验", "Programing"), "正在检测器件坏块" & CalcAdNo(mRep.Md) & " ...")
 
@@ -215,13 +218,13 @@ Partial Friend Class ClassFlash
                     End If
 
                     ' Counters and positions restart per partition, but AddrBadIgnoreListByte does
-                    ' not. The limit check therefore counts skips from earlier partitions and
-                    ' chips, and the alarm at exactly 3 entries fires at most once per socket.
+                    ' not. The limit check counts this partition's skips in AddrBadCount, and the
+                    ' alarm at exactly 3 entries fires at most once per socket.
                     BlockTotal = 0
                     For b = 0 To mDev.Md - 1
                         AddrBadCount(b) = 0
                         AddrChip(b) = AddrStart
-                        Addr(b) = AddrStart * SizeBlock
+                        Addr(b) = CLng(AddrStart) * SizeBlock
                     Next
 
                     Do
@@ -249,7 +252,7 @@ Partial Friend Class ClassFlash
                                     AddrBadCount(b) += 1
                                     AddrBadIgnoreListByte(b).Add(Hex(ChipBlock))
                                 Else
-                                    Addr(b) = CInt(AddrChip(b)) * SizeBlock
+                                    Addr(b) = CLng(AddrChip(b)) * SizeBlock
                                 End If
                             Next
                         Else
@@ -262,7 +265,7 @@ Partial Friend Class ClassFlash
                                 For ChipBlock = AddrChip(b) To AddrNextPartStart
                                     If mBBT(b * BlocksTotalPerChip + ChipBlock) = 0 Then
                                         AddrChip(b) = ChipBlock
-                                        Addr(b) = ChipBlock * SizeBlock
+                                        Addr(b) = CLng(ChipBlock) * SizeBlock
                                         Exit For
                                     ElseIf Not CheckGoodBlockOn(b, strChip) Then
                                         md = md And (255 - md2)
@@ -271,7 +274,7 @@ Partial Friend Class ClassFlash
 
                                         mRep.Log = mRep.Info
                                         mRep.Tip(b) = mRep.Info
-                                        mRep.Res(b) = gRes.PASS          '良好
+                                        mRep.Res(b) = gRes.gError          '失败
                                         mRep.Color = gColor.DARKGRAY
                                         Call Report()                      '继续循环比较
 
@@ -299,7 +302,7 @@ Partial Friend Class ClassFlash
 
                                         ' For example, with a limit of 2 the third listed block
                                         ' fails the socket.
-                                        If AddrBadIgnoreListByte(b).Count > BlockCountBadMax Then
+                                        If AddrBadCount(b) > BlockCountBadMax Then
                                             md = md And (255 - md2)
                                             mRep.Md = mRep.Md And (255 - md2)           '失败必须终止
                                             ReportError(b, "", "适配器#" & (b + 1).ToString & ": 校验错误(EVP03), 在块 " & ChipBlock.ToString & "(" & Hex(ChipBlock) & "h), " & "所在分区" & PartId.ToString & " 坏块超限(" & AddrBadIgnoreListByte(b).Count.ToString & ">" & BlockCountBadMax.ToString & ")!")
@@ -359,7 +362,7 @@ Partial Friend Class ClassFlash
                         ' compare.
                         If md > 0 Then
                             ' Buffer block 5 with 135168-byte file blocks starts at byte 675840.
-                            AddrFile = DbtIniStart * SizeBlockFile
+                            AddrFile = CLng(DbtIniStart) * SizeBlockFile
                             If OnlyIgnoreUserEcc Then
                                 For ChipBlock = 0 To PagesPerBlock - 1
                                     ' The stride is the full chip page, but only SizePage main

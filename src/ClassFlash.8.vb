@@ -120,6 +120,7 @@ Partial Friend Class ClassFlash
                 End If
                 '
                 sum0 = 0
+                massCount = 0
                 chipBlock = pb
                 '
                 'Read Block data
@@ -134,14 +135,14 @@ Partial Friend Class ClassFlash
                         Call Report()
                     End If
                     '
-                    start0 = block * blockSize
+                    start0 = CLng(block) * blockSize
                     start1 = start0
                     If SkipBadBlock Then
                         Do While chipBlock <= pz AndAlso mBBT(adno * blockBufferSize + chipBlock) > 0
                             chipBlock += 1
                         Loop
                         If chipBlock > pz Then Exit For
-                        start1 = chipBlock * blockSize
+                        start1 = CLng(chipBlock) * blockSize
                         chipBlock += 1
                     End If
                     '
@@ -248,7 +249,7 @@ Partial Friend Class ClassFlash
                     ' when only user blocks were read. E.g. 1024 blocks of 131072 bytes (128 MB)
                     ' in 64 s gives 2.00.
                     Call ReportSuccess("读取完成", "已读取器件数据共:" & blockBufferSize.ToString & _
-                        "块, 速率:" & Format((blockSize * blockBufferSize / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s")
+                        "块, 速率:" & Format((CLng(blockSize) * blockBufferSize / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s")
                 Else
                     Call ReportAlarm("已读取器件片选" & spi.ToString & ", " & "缓冲区校验码 " & mOpt.ChecksumValue(spi))
                 End If
@@ -402,10 +403,10 @@ Partial Friend Class ClassFlash
                     End If
                     '
                     massSeq(xxi) = prb
-                    massAddr(xxi) = prb * blockSize
+                    massAddr(xxi) = CLng(prb) * blockSize
                     ' Byte offset into the buffer file, matching the layout ReadNandAllBlocks
                     ' writes.
-                    areaParaValue = prb * blockSize
+                    areaParaValue = CLng(prb) * blockSize
                     AdNoDllCalled = clsDll.VerifyNand(fs, areaParaValue, massAddr, blockSize, _
                         PageSize, Md, mRep.Rmd, pw, pt)
                     '
@@ -426,7 +427,7 @@ Partial Friend Class ClassFlash
                 fs.Close()
                 '
                 prt = ", 有效数据共:" & blockBufferSize.ToString & _
-                        "块, 速率:" & Format((blockSize * blockBufferSize / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s"
+                        "块, 速率:" & Format((CLng(blockSize) * blockBufferSize / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s"
                 If mDev.SizeNand.Length = 1 Then
                     ReportSuccess("校验完成", "校验器件完成" & prt)
                 Else

@@ -612,7 +612,7 @@ Public Class ClassApp
     End Property
     Public WriteOnly Property StopByAuto() As Boolean
         Set(ByVal value As Boolean)
-            clsFlash.StopByAuto = True
+            clsFlash.StopByAuto = value
         End Set
     End Property
     Public ReadOnly Property GetStopByAuto() As Boolean
@@ -668,7 +668,7 @@ Public Class ClassApp
             If r Then mDev = clsFlash.Dev
             Return r
         Else
-            Return False
+            Return True
         End If
     End Function
     Private mAlreadyGetOpt As Boolean

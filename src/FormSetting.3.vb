@@ -121,6 +121,7 @@ Partial Public Class FormSetting
         frmMsg.Info = info & If(question = "", "", vbCrLf & vbCrLf & question)
         frmMsg.Lock = (question = "")
         frmMsg.ShowDialog(Me)
+        frmMsg.Dispose()
         Return frmMsg.Yes
     End Function
 

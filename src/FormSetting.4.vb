@@ -239,8 +239,8 @@ Partial Public Class FormSetting
 
         ' The mark address must lie from 512 up to the page size minus 1. Otherwise it defaults to
         ' SizeNandMain, for example 2048 when the main area is 2048 bytes. A stored -1 (the "Each
-        ' byte" choice) is also below 512 and is replaced here.
-        If mAppIni.BadBlockMarkAddr < 512 Or mAppIni.BadBlockMarkAddr >= CInt(mDev.SizeNandPage(0)) Then
+        ' byte" choice) is kept.
+        If mAppIni.BadBlockMarkAddr <> -1 And (mAppIni.BadBlockMarkAddr < 512 Or mAppIni.BadBlockMarkAddr >= CInt(mDev.SizeNandPage(0))) Then
             mAppIni.BadBlockMarkAddr = mDev.SizeNandMain(0)
         End If
 
@@ -393,8 +393,8 @@ Partial Public Class FormSetting
             mAppIni.WriteBlankPage = CheckBoxWriteBlankPage.Checked
         End If
 
-        ' These Text-to-Integer assignments convert implicitly, and empty or non-numeric text
-        ' throws InvalidCastException.
+        ' These Text-to-Integer assignments convert implicitly; CheckAppIni has already turned
+        ' away empty or non-numeric text in these boxes and the ones below.
         mAppIni.UserBlockStart = ComboUserBlockStart.Text
         mAppIni.UserBlockEnd = ComboUserBlockEnd.Text
 
@@ -413,11 +413,10 @@ Partial Public Class FormSetting
         If ComboBadBlockMarkValue.Text = "Non-FF" Then
             mAppIni.BadBlockMarkValue = -1
         Else
-            mAppIni.BadBlockMarkValue = ComboBadBlockMarkValue.Text
+            mAppIni.BadBlockMarkValue = CInt("&H" & ComboBadBlockMarkValue.Text)
         End If
 
-        ' CInt throws on empty or non-numeric text, and CheckAppIni runs the same conversion on
-        ' this box.
+        ' CInt throws on empty or non-numeric text, which CheckAppIni has already turned away.
         mAppIni.BadBlockMarkPage = CInt(TextBoxBadBlockMarkPage.Text)
 
         mAppIni.BadBlockMaxCound = CInt(ComboBadBlockMaxCound.Text)
@@ -453,6 +452,22 @@ Partial Public Class FormSetting
         End If
 
         If Info = "" Then
+            If Not IsNumeric(ComboUserBlockStart.Text) Or Not IsNumeric(ComboUserBlockEnd.Text) Then
+                Info = "设置错误在 [" & LabelUserBlock.Text & "]！" & vbCrLf & "请重新输入有效值..."
+            ElseIf Not IsNumeric(ComboGoodBlockStart.Text) Or Not IsNumeric(ComboGoodBlockEnd.Text) Then
+                Info = "设置错误在 [" & LabelGoodBlocks.Text & "]！" & vbCrLf & "请重新输入有效值..."
+            ElseIf Not IsNumeric(ComboBadBlockMarkAddr.Text) And ComboBadBlockMarkAddr.Text <> "Each byte" Then
+                Info = "设置错误在 [" & LabelBadBlockMarkAddr.Text & "]！" & vbCrLf & "请重新输入有效值..."
+            ElseIf Not IsNumeric("&H" & ComboBadBlockMarkValue.Text) And ComboBadBlockMarkValue.Text <> "Non-FF" Then
+                Info = "设置错误在 [" & LabelBadBlockMarkValue.Text & "]！" & vbCrLf & "请重新输入有效值..."
+            ElseIf Not IsNumeric(ComboBadBlockMaxCound.Text) Then
+                Info = "设置错误在 [" & LabelBadBlockMaxCound.Text & "]！" & vbCrLf & "请重新输入有效值..."
+            ElseIf Not IsNumeric(ComboSwBit.Text) Or Not IsNumeric(ComboSwByte.Text) Then
+                Info = "设置错误在 [" & LabelSw.Text & "]！" & vbCrLf & "请重新输入有效值..."
+            End If
+        End If
+
+        If Info = "" Then
             If CheckBoxStopByGoodBlocks.Checked = True Then
                 ' With stop-by-good-blocks set, the start must be 0 and the end at most the last
                 ' block. With 1024 blocks, that means start 0 and end 1023 or less.
@@ -473,11 +488,11 @@ Partial Public Class FormSetting
         End If
 
         If Info = "" Then
-            Dim v As Integer = CInt(TextBoxBadBlockMarkPage.Text)
+            Dim v As Integer
             ' k is the number of pages per block, and the mark page must be 0..k-1. SizeNandBlock
             ' 131072 and SizeNandPage 2048 give k = 64, so pages 0..63 are valid.
             Dim k As Integer = CInt(mDev.SizeNandBlock(0) \ mDev.SizeNandPage(0))
-            If v >= k Then
+            If Not Integer.TryParse(TextBoxBadBlockMarkPage.Text, v) OrElse v >= k Then
                 Info = "设置错误在 [" & LabelBadBlockMarkPage.Text & "]！" & vbCrLf & "输入的页序号超过当前芯片的每块页数目！请重新输入有效值(0~" & (k - 1).ToString & ")..."
             End If
         End If
@@ -488,6 +503,7 @@ Partial Public Class FormSetting
             mFormInfo.Lock = True
             mFormInfo.ListVisible = False
             mFormInfo.ShowDialog()
+            mFormInfo.Dispose()
             ' isCtrlC stays False, so any message ends in False whatever button is pressed.
             If isCtrlC = True And (mFormInfo.Yes = True Or mFormInfo.Ok = True) Then
             Else
@@ -495,6 +511,7 @@ Partial Public Class FormSetting
             End If
         End If
         Dim File As String = ""
+        mFormInfo.Dispose()
 
         Return True
     End Function

@@ -408,9 +408,8 @@ Partial Public Class FormSetting
         If mBusy Or mDev.SizeNandBlock Is Nothing Then Exit Sub
         mBusy = True
         spareOffset = Me.TextBoxBadBlockMarkPage.Text.Trim
-        If spareOffset <> "" Then
-            ' CInt throws if the trimmed text is not a number that fits in an Integer.
-            value = CInt(spareOffset)
+        ' Text that is not a number that fits in an Integer is left for CheckAppIni to turn away.
+        If Integer.TryParse(spareOffset, value) Then
             ' Pages per block, using integer division on the first device entry. For example, a
             ' 131072-byte block with 2048-byte pages gives 64, so 63 is the highest index
             ' accepted.

@@ -594,7 +594,7 @@ Module ModuleApp
             Return True
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return True
+            Return False
         End Try
     End Function
 
@@ -632,6 +632,7 @@ Module ModuleApp
                 ss = Split(s, "\")
                 If UCase(Path.GetFileName(s)) = "BUFFER0.PAR" Then
                     ss1 = File.ReadAllLines(s)
+                    If ss1.Length = 0 Then Continue For
                     Dim sss() As String
                     sss = Split(ss1(0), ",")
                     If sss.Length <> 5 Then

@@ -315,7 +315,7 @@ Friend NotInheritable Class SafeNativeMethods
     <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.VBByRefStr)> ByRef lpDirectoryName As String, _
     ByRef lpFreeBytesAvailableToCaller As Long, _
     ByRef lpTotalNumberOfBytes As Long, _
-    ByRef lpTotalNumberOfFreeBytes As Long) As Long
+    ByRef lpTotalNumberOfFreeBytes As Long) As Integer
     End Function
 
     ''' <summary>

@@ -150,6 +150,33 @@ Public Class FormSettingTests
     End Sub
 
     <Fact>
+    Public Sub TextThatIsNoNumberIsTurnedAwayOnOk()
+        Open("Setting")
+        Ctl(Of TextBox)("TextBoxBadBlockMarkPage").Text = "x"
+        Click("ButtonOk")
+        Assert.StartsWith("警告: 设置错误在 [指定检测Page(Dec)]", Shown.Last())
+        Ctl(Of TextBox)("TextBoxBadBlockMarkPage").Text = "1"
+        Ctl(Of ComboBox)("ComboUserBlockEnd").Text = ""
+        Click("ButtonOk")
+        Assert.StartsWith("警告: 设置错误在 [用户数据块区域(Dec)]", Shown.Last())
+        Assert.True(Dialog.Visible)
+        Assert.False(File.Exists(rig.IniFile))
+    End Sub
+
+    <Fact>
+    Public Sub OkKeepsTheHexMarkValueAndTheEachByteMarkAddress()
+        Open("Setting", Sub(ByRef a As AppIni)
+                            a.BadBlockMarkValue = &HFF
+                            a.BadBlockMarkAddr = -1
+                        End Sub)
+        Assert.Equal("FF", Ctl(Of ComboBox)("ComboBadBlockMarkValue").Text)
+        Click("ButtonOk")
+        Dim saved As AppIni = SavedIni(rig.Dev)
+        Assert.Equal(&HFF, saved.BadBlockMarkValue)
+        Assert.Equal(-1, saved.BadBlockMarkAddr)
+    End Sub
+
+    <Fact>
     Public Sub CancelAndTheTitleBarCloseWithoutSaving()
         Open("Setting", Sub(ByRef a As AppIni) a.Verify = True)
         Dim before As String = File.ReadAllText(rig.IniFile)

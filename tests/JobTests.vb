@@ -92,12 +92,15 @@ Public Class JobTests
     Public Sub BlankFlashPassesTheErasedChipAndFailsTheProgrammedOne()
         ClassDll.PutChip(0)
         ClassDll.PutChip(1)
-        rig.FillBuffer(2)
+        ' Block 0 stays erased, so the programmed chip is found at block 1.
+        Dim data() As Byte = rig.FillBuffer(2)
+        Array.Copy(Enumerable.Repeat(CByte(&HFF), Rig.BlockSize).ToArray(), data, Rig.BlockSize)
+        File.WriteAllBytes(rig.BufferFile, data)
         rig.Start()
         rig.Run("ProgramFlash")
         ClassDll.PutChip(0, Nothing, {4})
         Dim reps() As String = rig.Run("BlankFlash")
-        Assert.Contains(reps, Function(r) r.Contains("适配器#2: 查空错误(EBC06)"))
+        Assert.Contains(reps, Function(r) r.Contains("适配器#2: 查空错误(EBC06), 在块 1(1h)"))
         Assert.Contains(reps, Function(r) r.Contains("查空完成 (#1=OK, #2=NG)"))
     End Sub
 
@@ -145,6 +148,8 @@ Public Class JobTests
         Assert.False(rig.WaitFor("烧录完成", 1))
         rig.App.StartByAuto = 3
         Assert.True(rig.WaitFor("烧录完成 (#1=OK, #2=OK)"))
+        rig.App.StopByAuto = False
+        Assert.False(rig.WaitFor("Devices are already picked up by peripheral equipment", 1))
         rig.App.StopByAuto = True
         Assert.True(rig.WaitFor("Devices are already picked up by peripheral equipment"))
         rig.App.FlashDoWork("Cancel")
