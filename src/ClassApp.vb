@@ -140,7 +140,7 @@ Public Class ClassApp
             ' Drops the last four characters of BufferPath before appending the INI path:
             ' "D:\UP\Buff" gives "D:\UP\INI\SpiNAND_DB63_UID.ini". A BufferPath shorter than four
             ' characters makes Left throw.
-            Dim fi As String = Left(mOpt.BufferPath, mOpt.BufferPath.Length - 4) & "\INI\SpiNAND_DB63_UID.ini"
+            Dim fi As String = Left(mOpt.BufferPath, mOpt.BufferPath.Length - 4) & "\INI\" & gcAppName & ".ini"
             Dim r As Boolean = ReadAppIni(False, mAppIni, mDev, mOpt, fi)
             If r Then clsFlash.AppIni = mAppIni
             Return r

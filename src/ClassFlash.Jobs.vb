@@ -92,7 +92,7 @@ Partial Friend Class ClassFlash
             res = VerifyNand(mAppIni.AccessUserBlocks, True)    '校验
         End If
 
-        If InStr(LCase("SpiNAND_DB63_UID"), "eraselast") > 0 Then
+        If InStr(LCase(gcAppName), "eraselast") > 0 Then
             If res And mAppIni.EraseLast Then                       '擦除最后一次
                 res = SpiNandUnlock(mRep.Md, mAppIni.IntEccEnable) '解锁BL0
                 For i As Integer = 0 To mAppIni.EraseLastCount
@@ -177,7 +177,7 @@ Partial Friend Class ClassFlash
             Dim IntFlash = 0 '批量编程次数
             Do
                 If IntFlash = 0 Then
-                    ReportStartMass("开始量产", "开始量产烧录 " & mDev.Device & ", SpiNAND_DB63_UID" _
+                    ReportStartMass("开始量产", "开始量产烧录 " & mDev.Device & ", " & gcAppName _
                                     & " …   (" & Now.ToString & ")")
                 Else
                     ReportStartMass("开始量产", "开始量产烧录 …   (" & Now.ToString & ")")
@@ -226,7 +226,7 @@ Partial Friend Class ClassFlash
                 End If
             Loop
 
-            ReportStartMass("停止量产", "停止量产烧录 " & mDev.Device & ", SpiNAND_DB63_UID" _
+            ReportStartMass("停止量产", "停止量产烧录 " & mDev.Device & ", " & gcAppName _
                 & " …   (" & Now.ToString & ")")
 
 
@@ -295,7 +295,7 @@ Partial Friend Class ClassFlash
 
             ' Mode 2 reads every block, bad ones included. Any other mode reads around the bad
             ' blocks.
-            If mAppIni.SkipBadBlockMode = 2 Then '市场上有可能有坏块，但只用前面 hy ST
+            If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then '市场上有可能有坏块，但只用前面 hy ST
                 res = ReadNandAllBlocks(True)  '读取所有数据
             Else
                 res = ReadNandAllBlocks(True, True)    '读取所有数据
@@ -316,7 +316,7 @@ Partial Friend Class ClassFlash
             End If
 
             If res And mAppIni.VerifyOnce Then
-                If mAppIni.SkipBadBlockMode = 2 Then  '市场上有可能有坏块，但只用前面 hy ST
+                If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then  '市场上有可能有坏块，但只用前面 hy ST
                     res = VerifyNandAllBlocks(mAppIni.StopBySwapBits)    '校验
                 Else
                     res = VerifyNand(mAppIni.AccessUserBlocks, True)     '数据校验

@@ -242,7 +242,7 @@ Partial Friend Class ClassFlash
                         ' Mode 2 ignores bad blocks in place. The socket is left out of this
                         ' block's compare only, and AddrChip is not shifted, so chip and buffer
                         ' blocks stay one-to-one.
-                        If mAppIni.SkipBadBlockMode = 2 Then
+                        If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then
                             For b = 0 To mDev.Md - 1
                                 md2 = 2 ^ b
                                 If (md And md2) = 0 Then Continue For
@@ -320,7 +320,7 @@ Partial Friend Class ClassFlash
                                         ' fails the socket outright. Mode 0 fails it only if
                                         ' blocks to verify plus blocks skipped exceed mDBT_Count.
                                         If ChipBlock = AddrNextPartStart Then       '在chip的最后一块
-                                            If mAppIni.SkipBadBlockMode = 1 Then
+                                            If mAppIni.SkipBadBlockMode = gBadBlockMode.Partition Then
                                                 md = md And (255 - md2)
                                                 mRep.Md = mRep.Md And (255 - md2)           '失败必须终止
                                                 ReportError(b, "", "适配器#" & (b + 1).ToString & ": 校验错误(EVP13), 在块 " & ChipBlock.ToString & "(" & Hex(ChipBlock) & "h), 芯片所在分区" & PartId.ToString & " 末块(" & Hex(ChipBlock) & "h)为坏块, 已没空闲块校验数据块(" & Hex(DbtIniStart) & "h)!")
@@ -332,7 +332,7 @@ Partial Friend Class ClassFlash
                                                 Else
                                                     Exit For    '不中止当前Pipe
                                                 End If
-                                            ElseIf mAppIni.SkipBadBlockMode = 0 Then
+                                            ElseIf mAppIni.SkipBadBlockMode = gBadBlockMode.Skip Then
                                                 If AddrChipLast + AddrBadCount(b) > mDBT_Count Then
                                                     md = md And (255 - md2)
                                                     mRep.Md = mRep.Md And (255 - md2)
@@ -417,7 +417,7 @@ Partial Friend Class ClassFlash
                             ' In mode 1, any socket running past the chip end stops every socket.
                             ' Other modes drop only that socket.
                             If AddrChip(b) >= BlocksTotalPerChip Then
-                                If mAppIni.SkipBadBlockMode = 1 Then
+                                If mAppIni.SkipBadBlockMode = gBadBlockMode.Partition Then
                                     ReportError("校验失败", "校验器件失败(EVP08)")
                                     bufferfilestream.Close()
                                     Return False
@@ -456,7 +456,7 @@ Partial Friend Class ClassFlash
                         Else
                             Text2 = String.Join(",", AddrBadIgnoreAll) & "."
                         End If
-                        If mAppIni.SkipBadBlockMode = 2 Then     '忽略坏块数
+                        If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then     '忽略坏块数
                             ReportAlarm("适配器#" & (b + 1).ToString & ": 忽略芯片坏块数目共 " & AddrBadIgnoreListByte(b).Count.ToString & "块: " & Text2)
                         Else
                             ReportAlarm("适配器#" & (b + 1).ToString & ": 跳过芯片坏块数目共 " & AddrBadIgnoreListByte(b).Count.ToString & "块: " & Text2)

@@ -129,7 +129,7 @@ Partial Friend Class ClassFlash
                             ' being reset.
                             If nextBlock Then workMd = mRep.Md
 
-                            If mAppIni.SkipBadBlockMode = 2 Then
+                            If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then
                                 For i = 0 To mDev.Md - 1
                                     bit = CInt(2 ^ i)
                                     If (workMd And bit) = 0 Then Continue For
@@ -191,7 +191,7 @@ Partial Friend Class ClassFlash
                                             Exit For
                                         End If
                                         If blk = partEnd Then
-                                            If mAppIni.SkipBadBlockMode = 1 Then
+                                            If mAppIni.SkipBadBlockMode = gBadBlockMode.Partition Then
                                                 workMd = workMd And (255 - bit)
                                                 mRep.Md = mRep.Md And (255 - bit)
                                                 ReportError(i, "编程错误", "适配器#" & (i + 1).ToString() & ": 编程错误(EWP05), 在块 " & blk.ToString() & "(" & Hex(blk) & "h), 芯片所在分区" & part.ToString() & " 末块(" & Hex(blk) & "h)为坏块, 已没空闲块写入数据块(" & Hex(bufBlock) & "h)!")
@@ -202,7 +202,7 @@ Partial Friend Class ClassFlash
                                                 End If
                                                 Exit For
                                             End If
-                                            If mAppIni.SkipBadBlockMode = 0 Then
+                                            If mAppIni.SkipBadBlockMode = gBadBlockMode.Skip Then
                                                 ' Mode 0 only fails a bad last block when the
                                                 ' partition's blocks plus the bad blocks skipped in
                                                 ' it exceed mDBT_Count. Otherwise the scan simply
@@ -268,7 +268,7 @@ Partial Friend Class ClassFlash
                                         ' mode 1. In other modes it only leaves the current
                                         ' workMd.
                                         If chipBlock(i) >= blockSum Then
-                                            If mAppIni.SkipBadBlockMode = 1 Then
+                                            If mAppIni.SkipBadBlockMode = gBadBlockMode.Partition Then
                                                 ReportError("编程失败", "编程器件失败(EWP013)")
                                                 fs.Close()
                                                 Return False
@@ -324,7 +324,7 @@ Partial Friend Class ClassFlash
                                         If (mRep.Md And CInt(2 ^ i)) = 0 Then Continue For
                                         chipBlock(i) += 1
                                         If chipBlock(i) >= blockSum Then
-                                            If mAppIni.SkipBadBlockMode = 1 Then
+                                            If mAppIni.SkipBadBlockMode = gBadBlockMode.Partition Then
                                                 ReportError("编程失败", "编程器件失败(EWP08)")
                                                 fs.Close()
                                                 Return False
@@ -378,7 +378,7 @@ Partial Friend Class ClassFlash
                                     If (mRep.Md And CInt(2 ^ i)) = 0 Then Continue For
                                     chipBlock(i) += 1
                                     If chipBlock(i) >= blockSum Then
-                                        If mAppIni.SkipBadBlockMode = 1 Then
+                                        If mAppIni.SkipBadBlockMode = gBadBlockMode.Partition Then
                                             ReportError("编程失败", "编程器件失败(EWP10)")
                                             fs.Close()
                                             Return False
@@ -409,7 +409,7 @@ Partial Friend Class ClassFlash
                         Else
                             listText = String.Join(",", texts) & "."
                         End If
-                        If mAppIni.SkipBadBlockMode = 2 Then
+                        If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then
                             ReportAlarm("适配器#" & (i + 1).ToString() & ": 忽略芯片坏块数目共 " & badList(i).Count.ToString() & "块: " & listText)
                         Else
                             ReportAlarm("适配器#" & (i + 1).ToString() & ": 跳过芯片坏块数目共 " & badList(i).Count.ToString() & "块: " & listText)

@@ -496,12 +496,12 @@ Partial Friend Class ClassFlash
 
         '
         '
-        If mAppIni.SkipBadBlockMode = 0 Then
+        If mAppIni.SkipBadBlockMode = gBadBlockMode.Skip Then
             par = Lang("扫描缓冲区", "Scan Buffer")
             Call ReportStart(par, "已选择[坏块管理模式=Skip Bad Block (跳过坏块)], 扫描缓冲区数据...")
             RET = GetUbaInfoByScanBuffer(mDBT_FF, mPart)
             Return RET
-        ElseIf mAppIni.SkipBadBlockMode = 2 Or mAppIni.SkipBadBlockMode = 0 Then
+        ElseIf mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Or mAppIni.SkipBadBlockMode = gBadBlockMode.Skip Then
             Return True
         End If
         par = Lang("解析分区表", "Load Part")

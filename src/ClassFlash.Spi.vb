@@ -173,11 +173,11 @@ Partial Friend Class ClassFlash
         Dim bOk As Boolean = False
         ' The first matching name wins, and Option Compare Text makes InStr ignore case. A name
         ' that matches none of the tests goes to the ECCB019 routine.
-        If InStr(UCase("SpiNAND_DB63_UID"), "SPINAND_ECC90") > 0 Then
+        If InStr(UCase(gcAppName), "SPINAND_ECC90") > 0 Then
             bOk = SpiNandUnlock_ECC9010(smd, eccEnable)
-        ElseIf InStr(UCase("SpiNAND_DB63_UID"), "SPINAND_ECCB001") > 0 Then
+        ElseIf InStr(UCase(gcAppName), "SPINAND_ECCB001") > 0 Then
             bOk = SpiNandUnlock_ECCB001(smd, eccEnable)
-        ElseIf InStr(UCase("SpiNAND_DB63_UID"), "SPINAND_ECCB008") > 0 Then
+        ElseIf InStr(UCase(gcAppName), "SPINAND_ECCB008") > 0 Then
             bOk = SpiNandUnlock_ECCB008(smd, eccEnable)
         Else
             bOk = SpiNandUnlock_ECCB019(smd, eccEnable)

@@ -88,7 +88,7 @@ Partial Public Class FormSetting
             CheckBoxProgramVerify.Text = "逐块校验"
             ' In mass mode the stored ProgramVerify is not read back. Per-block verify is shown
             ' off only for SkipBadBlockMode 2 and on for every other mode.
-            If mAppIni.SkipBadBlockMode = 2 Then
+            If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then
                 CheckBoxProgramVerify.Checked = False
             Else
                 CheckBoxProgramVerify.Checked = True
@@ -144,7 +144,7 @@ Partial Public Class FormSetting
                 CheckBoxProgram.Checked = True
                 ' SkipBadBlockMode 2 clears the bad block check and disables its ByOne option, but
                 ' leaves the ByOne check state as loaded.
-                If mAppIni.SkipBadBlockMode = 2 Then
+                If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then
                     CheckBoxCheckBadBlock.Checked = False
                     CheckBoxCheckBadBlockByOne.Enabled = False
                     CheckBoxProgramVerify.Checked = False
@@ -156,7 +156,7 @@ Partial Public Class FormSetting
             Else
                 CheckBoxProgram.Text = "编程"
                 CheckBoxProgramVerify.Text = "逐块校验"
-                If mAppIni.SkipBadBlockMode = 2 Then
+                If mAppIni.SkipBadBlockMode = gBadBlockMode.Hardcopy Then
                     CheckBoxCheckBadBlock.Checked = False
                     CheckBoxCheckBadBlockByOne.Enabled = False
                     CheckBoxProgramVerify.Checked = False

@@ -15,7 +15,7 @@ Partial Public Class FormSetting
         Dim done As Boolean = True
         Dim rep As String
 
-        rep = "SpiNAND_DB63_UID (V3.1.08.20) 烧录设置与选项" & vbCrLf
+        rep = mAppName & " (" & gcAppVersion & ") 烧录设置与选项" & vbCrLf
         rep = rep & Me.GroupBoxFlow.Text & "：" & vbCrLf
         rep = rep & "    " & Me.LabelProNo.Text & " = " & Me.ComboBoxProNo.Text & vbCrLf
         ' An AdNo of 0 is reported as "all" (全部).
@@ -98,7 +98,7 @@ Partial Public Class FormSetting
             rep = rep & " (校验操作将忽略 Internal ECC Code)"
         End If
         rep = rep & vbCrLf
-        rep = rep & mAppName & " (V3.1.08.20) " & Me.TabPageAuto.Text & "等参数如上。" & vbCrLf
+        rep = rep & mAppName & " (" & gcAppVersion & ") " & Me.TabPageAuto.Text & "等参数如上。" & vbCrLf
         ' Drops the final vbCrLf. This is safe because the line above always ends the report with
         ' vbCrLf, so the text is at least two characters long.
         rep = Strings.Left(rep, rep.Length - 2)
@@ -126,7 +126,7 @@ Partial Public Class FormSetting
     ''' </summary>
     Private Function GetAppAbout() As String
         Dim info As String
-        info = "SpiNAND_DB63_UID (V3.1.08.20): " & vbCrLf
+        info = mAppName & " (" & gcAppVersion & "): " & vbCrLf
         info = info & "  20200611: 支持指定坏块检测Page。" & vbCrLf
         info = info & "  20200526: 支持备用区域用户数据与内部ECC。" & vbCrLf
         If InStr(mAppName, "EraseLast", CompareMethod.Text) > 0 Then

@@ -32,7 +32,7 @@ Partial Public Class FormSetting
         Set(ByVal Value As UP2013Module.ModuleDLL.gOptionStructure)
             mOpt = Value
             mLanguage = mOpt.Language
-            mAppIniFileName = Strings.Left(mOpt.BufferPath, mOpt.BufferPath.Length - 4) & "\INI\SpiNAND_DB63_UID.ini"
+            mAppIniFileName = Strings.Left(mOpt.BufferPath, mOpt.BufferPath.Length - 4) & "\INI\" & mAppName & ".ini"
             mRep.AppId = mOpt.AppId
             mRep.MdNc = mOpt.MdNc(mRep.AppId)
             ReDim mRep.Res(15)
@@ -158,10 +158,10 @@ Partial Public Class FormSetting
                 .SwByte = SwByte
                 .BadBlockMaxCound = BadBlockMaxCound
 
-                If .DataFileType = 1 Or .DataFileType = 3 Then
-                    .SkipBadBlockMode = 1
+                If .DataFileType = gDataFileType.Partition Or .DataFileType = gDataFileType.SmtImage Then
+                    .SkipBadBlockMode = gBadBlockMode.Partition
                 ElseIf Not mOpt.FileName Is Nothing AndAlso mOpt.FileName.Length > mDev.SizeNand.Length AndAlso File.Exists(mOpt.FileName(mDev.SizeNand.Length)) Then
-                    .SkipBadBlockMode = 1
+                    .SkipBadBlockMode = gBadBlockMode.Partition
                 End If
                 If mDev.SizeNandSpare(0) = 0 Then
                     .SwBit = 0

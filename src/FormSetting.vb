@@ -111,7 +111,7 @@ Partial Public Class FormSetting
     ''' <summary>
     ''' A Const is fixed at compile time, so this name cannot change at run time.
     ''' </summary>
-    Private Const mAppName As String = "SpiNAND_DB63_UID"
+    Private Const mAppName As String = gcAppName
     Private mDev As UP2013Module.ModuleDLL.gDeviceStructure
     ''' <summary>
     ''' The Boolean fields below start as False until code sets them.

@@ -575,8 +575,7 @@ Module ModuleApp
             ' With init the buffer is empty, so DataFileType is 0 at this point. The mode then
             ' follows the device name alone.
             If init Then
-                ' 3 and 1 are gDataFileType.SmtImage and gDataFileType.Partition.
-                If a.DataFileType = 3 Or a.DataFileType = 1 OrElse InStr(UCase(dev.Device), "PART") > 0 Then
+                If a.DataFileType = gDataFileType.SmtImage Or a.DataFileType = gDataFileType.Partition OrElse InStr(UCase(dev.Device), "PART") > 0 Then
                     a.SkipBadBlockMode = gBadBlockMode.Partition
                 Else
                     If InStr(UCase(dev.Device), "HARD") > 0 Then
@@ -585,7 +584,7 @@ Module ModuleApp
                         a.SkipBadBlockMode = gBadBlockMode.Skip
                     End If
                 End If
-                If a.DataFileType <> 3 Then
+                If a.DataFileType <> gDataFileType.SmtImage Then
                     a.BadBlockMaxByPart = False
                     a.SwBitByPart = False
                 End If
