@@ -21,7 +21,6 @@ Partial Friend Class ClassFlash
         ' The three attempts send READ ID in different ways. The entry for the attempt that
         ' matched is shown in the report, so the operator can see which way worked.
         Dim RmdCmd() As String = {"(w9Fr00)", "(w9Fw00)", "(w9F)"}
-        Dim i As Integer, j As Integer, ByteCount As Integer
         Dim Maf As String, Dev As String
         Dim Maf0(7) As String, Dev0(7) As String
         Dim ErrValMaf As String = "", ErrValDev As String = ""
@@ -204,24 +203,23 @@ Partial Friend Class ClassFlash
             Call ReportStart("检测坏块", "正在检测坏块" & CalcAdNo(mRep.Md) & " ....")
         End If
 
-        Dim StartTime As Integer, SpendMs As Integer
+        Dim StartTime As Integer
         ' The timeout grows with the block size. For example, PulseNand=100 and a block of 131072
         ' bytes give 655+3000 = 3655 ms.
         Dim Timeout As Integer = (mOpt.PulseNand * mDev.SizeNandBlock(0)) \ 20000 + 3000
         Dim gr As gRes = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, Timeout)
         gr = clsDll.SetMd(mRep.Md)
-        Dim Page As Integer, Count As Integer, r As Integer, md As Integer
+        Dim Count As Integer, md As Integer
         Dim StartBlock(7) As Long, StartPage As Long
         Dim rmd(63) As Byte
         Dim c(7) As ArrayList
 
 
         Dim i As Integer, j1 As Integer, p As Integer, StartBad As Integer, Bw As Integer
-        Dim PapgeSize As Integer, NandPageSumPerBlock As Integer, NandBlockSumPerCs As Integer, MainSize As Integer
-        Dim SpareSize As Integer, NandBlockSize As Integer, NandBlockSum As Integer, NandPageSumPerBlockTemp As Integer, NandPageSum As Long
-        Dim StartTime1 As Integer, SpendMs1 As Integer
-        Dim StartPageVal As Byte(), StartPageVal1 As Byte()
-        Dim MainData As Long, MainData1 As Long, SizeBadPage As Integer
+        Dim PapgeSize As Integer, NandPageSumPerBlock As Integer, MainSize As Integer
+        Dim SpareSize As Integer, NandBlockSize As Integer, NandBlockSum As Integer
+        Dim StartPageVal As Byte()
+        Dim MainData As Long, SizeBadPage As Integer
         For i = 0 To mDev.Md - 1
             c(i) = New ArrayList
         Next
@@ -349,13 +347,13 @@ Partial Friend Class ClassFlash
             Dim Timeout As Integer = (mOpt.PulseNand * mDev.SizeNandBlock(0)) \ 20000 + 3000
             Dim gr As gRes = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, Timeout)
             gr = clsDll.SetMd(mRep.Md)
-            Dim Page As Integer, Count As Integer, r As Integer, md As Integer
+            Dim Count As Integer, md As Integer
             Dim StartBlock(7) As Long, StartPage As Long
             Dim rmd(63) As Byte
             Dim c(7) As ArrayList
-            Dim i As Integer, j As Integer, StartBad As Integer, Bw As Integer
-            Dim PapgeSize As Integer, NandPageSumPerBlock As Integer, NandBlockSumPerCs As Integer, MainSize As Integer
-            Dim SpareSize As Integer, NandBlockSize As Integer, NandBlockSum As Integer, NandPageSumPerBlockTemp As Integer, NandPageSum As Long
+            Dim StartBad As Integer, Bw As Integer
+            Dim PapgeSize As Integer, NandPageSumPerBlock As Integer
+            Dim NandBlockSize As Integer, NandBlockSum As Integer
             For i1 As Integer = 0 To mDev.Md - 1
                 c(i1) = New ArrayList
             Next
@@ -426,24 +424,22 @@ Partial Friend Class ClassFlash
     Private Function CheckNandBadBlockMdByPage0Page63() As Boolean
         Call ReportStart("检测坏块", "正在检测坏块" & CalcAdNo(mRep.Md) & " ......")
 
-        Dim StartTime As Integer, SpendMs As Integer
+        Dim StartTime As Integer
         Dim Timeout As Integer = (mOpt.PulseNand * mDev.SizeNandBlock(0)) \ 20000 + 3000
         Dim gr As gRes = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, Timeout)
         gr = clsDll.SetMd(mRep.Md)
         clsDll.op(20, 1)      'CS0
-        Dim Page As Integer, Count As Integer, r As Integer, md As Integer
+        Dim Count As Integer, md As Integer
         Dim StartBlock(7) As Long, StartPage As Long
         Dim rmd(63) As Byte
         Dim c(7) As ArrayList
 
 
         Dim i As Integer, j As Integer, j1 As Integer, p As Integer, StartBad As Integer, Bw As Integer
-        Dim PapgeSize As Integer, NandPageSumPerBlock As Integer, NandBlockSumPerCs As Integer, MainSize As Integer
-        Dim SpareSize As Integer, NandBlockSize As Integer, NandBlockSum As Integer, NandPageSumPerBlockTemp As Integer, NandPageSum As Long
-        Dim StartTime1 As Integer, SpendMs1 As Integer
-        Dim StartPageVal As Byte(), StartPageVal1 As Byte()
-        Dim MainVal As Byte, MainVal1 As Byte
-        Dim MainData As Long, MainData1 As Long, SizeBadPage As Integer, IsAlarm As Boolean
+        Dim PapgeSize As Integer, NandPageSumPerBlock As Integer, MainSize As Integer
+        Dim SpareSize As Integer, NandBlockSize As Integer, NandBlockSum As Integer
+        Dim StartTime1 As Integer
+        Dim MainData As Long, MainData1 As Long, IsAlarm As Boolean
 
         For i = 0 To mDev.Md - 1
             c(i) = New ArrayList

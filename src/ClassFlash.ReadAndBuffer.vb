@@ -37,7 +37,7 @@ Partial Friend Class ClassFlash
         Dim massSum(0) As Long
         Dim massCount As Integer
         Dim allsum As Long
-        Dim pb, pv, pz, bs, sn, ip As Integer
+        Dim pb, pz, bs As Integer
         '
         Dim pi As Integer
         Dim block As Integer
@@ -45,12 +45,7 @@ Partial Friend Class ClassFlash
         Dim PageSize As Integer
         Dim sizeMain As Integer
         Dim sizeSpare As Integer
-        Dim pageMain As Integer
-        Dim pageSpare As Integer
-        Dim sp As Integer
         Dim bw As Integer
-        Dim bs2 As Integer
-        Dim bs3 As Integer
         '
         Dim spi As Integer
         Dim prog0 As Integer
@@ -310,7 +305,6 @@ Partial Friend Class ClassFlash
         Dim AdNoDllCalled As ModuleDLL.gRes
         Dim Md As Integer
         Dim xxi As Integer
-        Dim ad As Integer
         '
         ReportStart(Lang("正在校验", "Verifying..."), Lang("正在校验器件所有块 #" & mAppIni.AdNoOnce.ToString & " ...", "Verifying. Please waiting ..."))
         '
@@ -318,22 +312,14 @@ Partial Friend Class ClassFlash
         Dim PageSize As Integer
         Dim sizeMain As Integer
         Dim sizeSpare As Integer
-        Dim sp As Integer
         Dim bw As Integer
         Dim blockBufferSize As Integer
-        Dim sn As Integer
-        Dim ip As Integer
-        Dim bs As Integer
-        Dim bs98 As Integer
         Dim pb As Integer
         Dim pz As Integer
         Dim pi As Integer
         Dim spi As Integer
         Dim prog0 As Integer
         Dim fs As FileStream
-        Dim block As Integer
-        Dim pageMain As Integer
-        Dim pageSpare As Integer
         '
         Dim massSeq(mDev.Md - 1) As Long
         Dim massAddr(mDev.Md - 1) As Long
@@ -356,7 +342,6 @@ Partial Friend Class ClassFlash
         ' StopBySwapBits clears the bit-swap setting while the byte-swap setting is kept.
         If mAppIni.StopBySwapBits Then pw = 0
         Dim prv As Integer
-        Dim prn As Integer
         Dim prt As String
         Dim prb As Integer
         Dim pp As Integer
