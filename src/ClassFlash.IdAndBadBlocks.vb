@@ -210,18 +210,18 @@ Partial Friend Class ClassFlash
         Dim gr As gRes = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, Timeout)
         gr = clsDll.SetMd(mRep.Md)
         Dim Count As Integer, md As Integer
-        Dim StartBlock(7) As Long, StartPage As Long
+        Dim StartBlock(7) As Long, LastBlock As Long
         Dim rmd(63) As Byte
-        Dim c(7) As ArrayList
+        Dim BadBlocks(7) As ArrayList
 
 
-        Dim i As Integer, j1 As Integer, p As Integer, StartBad As Integer, Bw As Integer
-        Dim PapgeSize As Integer, NandPageSumPerBlock As Integer, MainSize As Integer
+        Dim i As Integer, j1 As Integer, p As Integer, BatchStart As Integer, Bw As Integer
+        Dim PageSize As Integer, NandPageSumPerBlock As Integer, MainSize As Integer
         Dim SpareSize As Integer, NandBlockSize As Integer, NandBlockSum As Integer
         Dim StartPageVal As Byte()
         Dim MainData As Long, SizeBadPage As Integer
         For i = 0 To mDev.Md - 1
-            c(i) = New ArrayList
+            BadBlocks(i) = New ArrayList
         Next
 
         Try
@@ -233,32 +233,32 @@ Partial Friend Class ClassFlash
                     gr = clsDll.SetMd(md)
                     clsDll.op(20, 2 ^ j1)
                     Bw = mDev.BwNand(j1)
-                    PapgeSize = mDev.SizeNandPage(j1)
+                    PageSize = mDev.SizeNandPage(j1)
                     MainSize = mDev.SizeNandMain(j1)
                     SpareSize = mDev.SizeNandSpare(j1)
                     NandBlockSize = mDev.SizeNandBlock(j1)
                     NandBlockSum = mDev.SizeNandBlockSum(j1)
-                    NandPageSumPerBlock = NandBlockSize \ PapgeSize
+                    NandPageSumPerBlock = NandBlockSize \ PageSize
                     ' With no spare size given, 64 bytes are added to each page and the block size
                     ' is recomputed. For example, 2048-byte pages in a 131072-byte block give 64
                     ' pages, so the block becomes 64*2112 = 135168 bytes.
                     If SpareSize = 0 Then
-                        PapgeSize += &H40
-                        NandBlockSize = PapgeSize * NandPageSumPerBlock
+                        PageSize += &H40
+                        NandBlockSize = PageSize * NandPageSumPerBlock
                     End If
 
                     ' Blocks are checked 64 at a time, which matches the 64-byte rmd result. The
                     ' last batch is shortened. For example, with 1000 blocks the batch at 960 has
                     ' Count=40.
                     Count = 64
-                    StartPage = NandBlockSum - 1
-                    For StartBad = 0 To StartPage Step Count
-                        p = (StartBad + Count) * 100 \ NandBlockSum
+                    LastBlock = NandBlockSum - 1
+                    For BatchStart = 0 To LastBlock Step Count
+                        p = (BatchStart + Count) * 100 \ NandBlockSum
                         If mRep.Prog <> p Then mRep.Prog = p : Report()
-                        If (StartBad + Count) > StartPage Then Count = StartPage - StartBad + 1
+                        If (BatchStart + Count) > LastBlock Then Count = LastBlock - BatchStart + 1
 
                         rmd = New Byte(63) {}
-                        gr = clsDll.CheckNandBadBlock(StartBad, Count, Bw, NandBlockSize, PapgeSize, mAppIni.BadBlockMarkAddr, md, rmd)
+                        gr = clsDll.CheckNandBadBlock(BatchStart, Count, Bw, NandBlockSize, PageSize, mAppIni.BadBlockMarkAddr, md, rmd)
                         If isCancel(gr, "ECM015") Then Return False
                         If gr <> gRes.Pass Then
                             ' Any hardware failure clears every socket, not only the one being
@@ -268,14 +268,14 @@ Partial Friend Class ClassFlash
                         End If
 
                         For j As Integer = 0 To Count - 1
-                            StartBlock(i) = StartBad + j
+                            StartBlock(i) = BatchStart + j
                             ' rmd holds one byte per block and one bit per socket, and a clear bit
                             ' marks a bad block. mBBT has one byte per block per socket at
                             ' i*NandBlockSum+block. A block that is already marked is not added to
-                            ' c(i) again.
+                            ' BadBlocks(i) again.
                             If ((rmd(j) And md) = 0) And mBBT(i * NandBlockSum + StartBlock(i)) = 0 Then
                                 mBBT(i * NandBlockSum + StartBlock(i)) = 1
-                                c(i).Add(Hex(StartBlock(i)))
+                                BadBlocks(i).Add(Hex(StartBlock(i)))
                             End If
                         Next
 
@@ -284,17 +284,17 @@ Partial Friend Class ClassFlash
                         ' Blocks already found bad are only logged.
                         If mAppIni.BadBlockMarkPage > 1 Then    '检查第Page页的坏块标志是否是FF
                             StartTime = My.Computer.Clock.TickCount
-                            SizeBadPage = PapgeSize * 8
+                            SizeBadPage = PageSize * 8
                             StartPageVal = New Byte(SizeBadPage - 1) {}
                             For j As Integer = 0 To Count - 1
-                                StartBlock(i) = StartBad + j
+                                StartBlock(i) = BatchStart + j
                                 If (rmd(j) And md) = 0 Then
                                     ReportAlarmSdk(i.ToString & " D - 忽略LGO坏块=0x" & Hex(StartBlock(i)) & "，" & StartBlock(i).ToString)
                                 Else
                                     ' For example, block 5 with a 135168-byte block, 2112-byte
                                     ' pages and page 2 gives 675840+4224 = 680064.
-                                    MainData = StartBlock(i) * NandBlockSize + PapgeSize * mAppIni.BadBlockMarkPage
-                                    gr = clsDll.ReadNand(StartPageVal, MainData, SizeBadPage, PapgeSize, md, mRep.Rmd)
+                                    MainData = StartBlock(i) * NandBlockSize + PageSize * mAppIni.BadBlockMarkPage
+                                    gr = clsDll.ReadNand(StartPageVal, MainData, SizeBadPage, PageSize, md, mRep.Rmd)
                                     If isCancel(gr, "ECB64") Then Return False
                                     If gr <> gRes.Pass Then
                                         mRep.Md = 0
@@ -302,7 +302,7 @@ Partial Friend Class ClassFlash
                                     End If
                                     If StartPageVal(MainSize) <> &HFF Then
                                         mBBT(i * NandBlockSum + StartBlock(i)) = 1
-                                        c(i).Add(Hex(StartBlock(i)))
+                                        BadBlocks(i).Add(Hex(StartBlock(i)))
                                         ReportAlarmSdk(i.ToString & "- 判断Page" & mAppIni.BadBlockMarkPage.ToString & "检测到坏块=0x" & Hex(StartBlock(i)) & "，" & StartBlock(i).ToString & "，0x" & Hex(MainData))
                                     End If
                                 End If
@@ -313,17 +313,17 @@ Partial Friend Class ClassFlash
             Next
 
             ' Overrun is judged per die only after every socket has been scanned, using the lists
-            ' collected in c.
+            ' collected in BadBlocks.
             For j1 = 0 To mDev.SizeNand.Length - 1
-                If CheckNandBadBlockOverrun(j1, True, c) = False Then Return False
+                If CheckNandBadBlockOverrun(j1, True, BadBlocks) = False Then Return False
             Next
             Call ReportSuccess("检测完成", "检测坏块完成")
 
             Return True
         Catch ex As Exception
             mRep.Md = 0
-            ' StartBad is included so the message shows which batch of blocks was being read.
-            Call ReportError("检测失败", "检测坏块失败[ECB00]" & CStr(StartBad) & ex.ToString) : Return False
+            ' BatchStart is included so the message shows which batch of blocks was being read.
+            Call ReportError("检测失败", "检测坏块失败[ECB00]" & CStr(BatchStart) & ex.ToString) : Return False
         End Try
     End Function
 
@@ -348,42 +348,41 @@ Partial Friend Class ClassFlash
             Dim gr As gRes = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, Timeout)
             gr = clsDll.SetMd(mRep.Md)
             Dim Count As Integer, md As Integer
-            Dim StartBlock(7) As Long, StartPage As Long
+            Dim StartBlock(7) As Long, LastBlock As Long
             Dim rmd(63) As Byte
-            Dim c(7) As ArrayList
-            Dim StartBad As Integer, Bw As Integer
-            Dim PapgeSize As Integer, NandPageSumPerBlock As Integer
+            Dim BadBlocks(7) As ArrayList
+            Dim BatchStart As Integer, Bw As Integer
+            Dim PageSize As Integer, NandPageSumPerBlock As Integer
             Dim NandBlockSize As Integer, NandBlockSum As Integer
             For i1 As Integer = 0 To mDev.Md - 1
-                c(i1) = New ArrayList
+                BadBlocks(i1) = New ArrayList
             Next
             ' ReDim clears the table. It gives eight sockets room for as many blocks as die 0 has.
             ReDim mBBT((CType(mDev.SizeNandBlockSum(0) * 8 - 1, Integer)))
 
-            StartBad = mAppIni.BadBlockMarkAddr
             For j1 As Integer = 0 To mDev.SizeNand.Length - 1
                 clsDll.op(20, 2 ^ j1)
                 Bw = mDev.BwNand(j1)
-                PapgeSize = mDev.SizeNandPage(j1)
+                PageSize = mDev.SizeNandPage(j1)
                 NandBlockSize = mDev.SizeNandBlock(j1)
                 NandBlockSum = mDev.SizeNandBlockSum(j1)
-                NandPageSumPerBlock = NandBlockSize \ PapgeSize
+                NandPageSumPerBlock = NandBlockSize \ PageSize
                 If mDev.SizeNandSpare(j1) = 0 Then
-                    PapgeSize += &H40
-                    NandBlockSize = PapgeSize * NandPageSumPerBlock
+                    PageSize += &H40
+                    NandBlockSize = PageSize * NandPageSumPerBlock
                 End If
 
                 Count = 64
-                StartPage = NandBlockSum - 1
-                For StartBad = 0 To StartPage Step Count
-                    Dim n As Integer = (StartBad + Count) * 100 \ NandBlockSum
+                LastBlock = NandBlockSum - 1
+                For BatchStart = 0 To LastBlock Step Count
+                    Dim n As Integer = (BatchStart + Count) * 100 \ NandBlockSum
                     If mRep.Prog <> n Then mRep.Prog = n : Report()
-                    If (StartBad + Count) > StartPage Then Count = StartPage - StartBad + 1
+                    If (BatchStart + Count) > LastBlock Then Count = LastBlock - BatchStart + 1
 
                     rmd = New Byte(63) {}
                     ' This passes the full socket mask, unlike CheckNandBadBlock, which scans one
                     ' socket at a time.
-                    gr = clsDll.CheckNandBadBlock(StartBad, Count, Bw, NandBlockSize, PapgeSize, mAppIni.BadBlockMarkAddr, mRep.Md, rmd)
+                    gr = clsDll.CheckNandBadBlock(BatchStart, Count, Bw, NandBlockSize, PageSize, mAppIni.BadBlockMarkAddr, mRep.Md, rmd)
                     If isCancel(gr, "ECM016") Then Return False
                     If gr <> gRes.Pass Then
                         mRep.Md = 0
@@ -394,10 +393,10 @@ Partial Friend Class ClassFlash
                         For j2 As Integer = 0 To mDev.Md - 1
                             md = 2 ^ j2
                             If (mRep.Md And md) = 0 Then Continue For
-                            StartBlock(j2) = StartBad + Block
+                            StartBlock(j2) = BatchStart + Block
                             If ((rmd(Block) And md) = 0) And mBBT(j2 * NandBlockSum + StartBlock(j2)) = 0 Then
                                 mBBT(j2 * NandBlockSum + StartBlock(j2)) = 1
-                                c(j2).Add(Hex(StartBlock(j2)))
+                                BadBlocks(j2).Add(Hex(StartBlock(j2)))
                             End If
                         Next
                     Next
@@ -405,7 +404,7 @@ Partial Friend Class ClassFlash
 
                 ' Overrun is checked after each die here, so a die over the limit stops the scan
                 ' before the next die.
-                If Not CheckNandBadBlockOverrun(j1, True, c) Then Return False
+                If Not CheckNandBadBlockOverrun(j1, True, BadBlocks) Then Return False
             Next
 
             Call ReportSuccess("检测完成", "检测坏块完成")
@@ -430,19 +429,19 @@ Partial Friend Class ClassFlash
         gr = clsDll.SetMd(mRep.Md)
         clsDll.op(20, 1)      'CS0
         Dim Count As Integer, md As Integer
-        Dim StartBlock(7) As Long, StartPage As Long
+        Dim StartBlock(7) As Long, LastBlock As Long
         Dim rmd(63) As Byte
-        Dim c(7) As ArrayList
+        Dim BadBlocks(7) As ArrayList
 
 
-        Dim i As Integer, j As Integer, j1 As Integer, p As Integer, StartBad As Integer, Bw As Integer
-        Dim PapgeSize As Integer, NandPageSumPerBlock As Integer, MainSize As Integer
+        Dim i As Integer, j As Integer, j1 As Integer, p As Integer, BatchStart As Integer, Bw As Integer
+        Dim PageSize As Integer, NandPageSumPerBlock As Integer, MainSize As Integer
         Dim SpareSize As Integer, NandBlockSize As Integer, NandBlockSum As Integer
         Dim StartTime1 As Integer
         Dim MainData As Long, MainData1 As Long, IsAlarm As Boolean
 
         For i = 0 To mDev.Md - 1
-            c(i) = New ArrayList
+            BadBlocks(i) = New ArrayList
         Next
 
         IsAlarm = False
@@ -456,29 +455,29 @@ Partial Friend Class ClassFlash
                 gr = clsDll.SetMd(md)
                 clsDll.op(20, 2 ^ j)
                 Bw = mDev.BwNand(j)
-                PapgeSize = mDev.SizeNandPage(j)
+                PageSize = mDev.SizeNandPage(j)
                 MainSize = mDev.SizeNandMain(j)
                 SpareSize = mDev.SizeNandSpare(j)
                 NandBlockSize = mDev.SizeNandBlock(j)
                 NandBlockSum = mDev.SizeNandBlockSum(j)
-                NandPageSumPerBlock = NandBlockSize \ PapgeSize
+                NandPageSumPerBlock = NandBlockSize \ PageSize
                 If SpareSize = 0 Then
                     ' The 64-byte spare assumed here also sets SpareSize.
                     SpareSize = 64
-                    PapgeSize += &H40
-                    NandBlockSize = PapgeSize * NandPageSumPerBlock
+                    PageSize += &H40
+                    NandBlockSize = PageSize * NandPageSumPerBlock
                 End If
 
                 Count = 64
-                StartPage = NandBlockSum - 1
-                For StartBad = 0 To StartPage Step Count
-                    p = (StartBad + Count) * 100 \ NandBlockSum
+                LastBlock = NandBlockSum - 1
+                For BatchStart = 0 To LastBlock Step Count
+                    p = (BatchStart + Count) * 100 \ NandBlockSum
                     If mRep.Prog <> p Then mRep.Prog = p : Report()
-                    If (StartBad + Count) > StartPage Then Count = StartPage - StartBad + 1
+                    If (BatchStart + Count) > LastBlock Then Count = LastBlock - BatchStart + 1
 
                     rmd = New Byte(63) {}
-                    Dim valFirstPage As Byte() = New Byte((PapgeSize * 8 - 1)) {}   '取每个Block第0页
-                    Dim valLastPage As Byte() = New Byte((PapgeSize * 8 - 1)) {}    '取每个Block第NandPageSumPerBlock-1页
+                    Dim valFirstPage As Byte() = New Byte((PageSize * 8 - 1)) {}   '取每个Block第0页
+                    Dim valLastPage As Byte() = New Byte((PageSize * 8 - 1)) {}    '取每个Block第NandPageSumPerBlock-1页
                     Dim blockBad0 As Byte = 0, blockBadLast As Byte = 0, isBadBlock As Boolean = False
                     '检查每个Block的第0页和最后一页的坏块标志，如果不是FF，记录为坏块
                     For Block As Integer = 0 To Count - 1
@@ -486,10 +485,10 @@ Partial Friend Class ClassFlash
                         blockBad0 = 0
                         blockBadLast = 0
                         isBadBlock = False
-                        StartBlock(j1) = StartBad + Block
+                        StartBlock(j1) = BatchStart + Block
                         StartTime1 = My.Computer.Clock.TickCount
                         MainData = StartBlock(j1) * NandBlockSize
-                        gr = clsDll.ReadNand(valFirstPage, MainData, PapgeSize * 8, PapgeSize, md, mRep.Rmd)
+                        gr = clsDll.ReadNand(valFirstPage, MainData, PageSize * 8, PageSize, md, mRep.Rmd)
 
                         If valFirstPage(MainSize) <> &HFF Then
                             blockBad0 = 1
@@ -497,15 +496,15 @@ Partial Friend Class ClassFlash
 
                         ' For example, block 5 with a 135168-byte block, 2112-byte pages and 64
                         ' pages per block gives 675840+133056 = 808896.
-                        MainData1 = CLng(StartBad + Block) * NandBlockSize + PapgeSize * (NandPageSumPerBlock - 1)
-                        If gr = gRes.Pass Then gr = clsDll.ReadNand(valLastPage, MainData1, PapgeSize * 8, PapgeSize, md, mRep.Rmd)
+                        MainData1 = CLng(BatchStart + Block) * NandBlockSize + PageSize * (NandPageSumPerBlock - 1)
+                        If gr = gRes.Pass Then gr = clsDll.ReadNand(valLastPage, MainData1, PageSize * 8, PageSize, md, mRep.Rmd)
 
                         If valLastPage(MainSize) <> &HFF Then
                             blockBadLast = 1
                         End If
                         If blockBad0 = 1 Or blockBadLast = 1 Then
                             mBBT(j1 * NandBlockSum + StartBlock(j1)) = 1
-                            c(j1).Add(Hex(StartBlock(j1)))
+                            BadBlocks(j1).Add(Hex(StartBlock(j1)))
                             isBadBlock = True
                         End If
 
@@ -521,8 +520,8 @@ Partial Friend Class ClassFlash
         Next
 
         For j = 0 To mDev.SizeNand.Length - 1
-            ' The overrun check runs once per die after all sockets, using the lists in c.
-            If Not CheckNandBadBlockOverrun(j, True, c) Then Return False
+            ' The overrun check runs once per die after all sockets, using the lists in BadBlocks.
+            If Not CheckNandBadBlockOverrun(j, True, BadBlocks) Then Return False
         Next
         Call ReportSuccess("检测完成", "检测坏块完成")
 

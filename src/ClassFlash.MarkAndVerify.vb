@@ -13,15 +13,14 @@ Partial Friend Class ClassFlash
         Dim SizeBlock As Integer = mDev.SizeNandBlock(ChipNum)
         Dim SizePage As Integer = mDev.SizeNandPage(ChipNum)
         Dim SizeMain As Integer = mDev.SizeNandMain(ChipNum)
-        ' This is block size over page size, i.e. pages per block, used for the last-page offset.
-        Dim BlocksPerChip As Integer = SizeBlock \ SizePage
+        Dim PagesPerBlock As Integer = SizeBlock \ SizePage
         Dim BlocksTotalPerChip As Integer = mDev.SizeNandBlockSum(ChipNum)
         ' Without spare, the page widens by 64 bytes and the block is recomputed from it, e.g.
         ' (2048 + 64) * 64 = 135168. SpiNandUnlock is called with False here and with True at the
         ' end.
         If mDev.SizeNandSpare(ChipNum) = 0 Then
             SizePage += 64
-            SizeBlock = SizePage * BlocksPerChip
+            SizeBlock = SizePage * PagesPerBlock
             Call SpiNandUnlock(mRep.Md, False)
         End If
 
@@ -61,16 +60,16 @@ Partial Friend Class ClassFlash
 
         err = clsDll.SetMd(mRep.Md)
         clsDll.op(20, 1)
-        Dim info(64 - 1) As Byte
-        Dim PpInfo(64 - 1) As Byte
+        Dim EraseStatus(64 - 1) As Byte
+        Dim EraseMask(64 - 1) As Byte
         Dim ChipData(SizeBlock - 1) As Byte
         Dim ChipRead(SizeBlock - 1) As Byte
         ' ChipData is zero except this 16-byte pattern at the start of page index 1 and of the
         ' last page. The byte at SizeMain in the first and last page stays zero for the read-back
         ' check.
-        Dim ff As Byte() = {&H0, &H0, &H55, &H50, &H4E, &H45, &H57, &H42, &H41, &H44, &H42, &H4C, &H4F, &H43, &H4B, &H31}
-        Array.Copy(ff, 0, ChipData, SizePage, ff.Length)
-        Array.Copy(ff, 0, ChipData, SizePage * (BlocksPerChip - 1), ff.Length) '第1、最后一页写BadMark
+        Dim MarkTag As Byte() = {&H0, &H0, &H55, &H50, &H4E, &H45, &H57, &H42, &H41, &H44, &H42, &H4C, &H4F, &H43, &H4B, &H31}
+        Array.Copy(MarkTag, 0, ChipData, SizePage, MarkTag.Length)
+        Array.Copy(MarkTag, 0, ChipData, SizePage * (PagesPerBlock - 1), MarkTag.Length) '第1、最后一页写BadMark
 
         For i As Integer = 0 To BlocksTotalPerChip - 1
             FailMd = 0
@@ -88,7 +87,7 @@ Partial Friend Class ClassFlash
                     ' socket, but only bit md is set.
                     Call clsDll.SetMd(md)
                     Call clsDll.op(20, 2 ^ ChipNum)
-                    err = clsDll.EraseNandBlock(i, 1, SizeBlock, SizePage, md, PpInfo, info)
+                    err = clsDll.EraseNandBlock(i, 1, SizeBlock, SizePage, md, EraseMask, EraseStatus)
                     If isCancel(err, "ECM014") Then Return False
                     err = clsDll.WriteNand(ChipData, Addr, SizeBlock, SizePage, md, mRep.Rmd)
                     If isCancel(err, "ECM015") Then Return False
@@ -107,7 +106,7 @@ Partial Friend Class ClassFlash
                     End If
                     ' The mark counts as written when the byte at SizeMain of the first and last
                     ' page reads back 0. Otherwise the socket fails.
-                    If ChipRead(SizeMain) = 0 And ChipRead(SizeMain + SizePage * (BlocksPerChip - 1)) = 0 Then
+                    If ChipRead(SizeMain) = 0 And ChipRead(SizeMain + SizePage * (PagesPerBlock - 1)) = 0 Then
                         Continue For
                     End If
                     mRep.Md = mRep.Md And (255 - md)
@@ -201,18 +200,17 @@ Partial Friend Class ClassFlash
                 ' below), number of blocks to verify, index 3, bad-block limit, and the
                 ' buffer-file block to start from.
                 For PartId As Integer = 0 To mPart.Length \ 6 - 1
-                    Dim AddrStart As Integer = mPart(6 * PartId)
-                    Dim AddrNextPartStart As Integer = mPart(1 + 6 * PartId)
-                    Dim AddrChipLast As Integer = mPart(2 + 6 * PartId)
+                    Dim PartStart As Integer = mPart(6 * PartId)
+                    Dim PartEnd As Integer = mPart(1 + 6 * PartId)
+                    Dim PartBlocks As Integer = mPart(2 + 6 * PartId)
                     Dim BlockCountBadMax As Integer = mPart(4 + 6 * PartId)
-                    Dim DbtIniStartFile As Integer = mPart(3 + 6 * PartId)
-                    Dim DbtIniStart As Integer = mPart(5 + 6 * PartId)
+                    Dim BufBlock As Integer = mPart(5 + 6 * PartId)
 
                     If mAppIni.BadBlockMaxByPart Then BlockCountBadMax = mAppIni.BadBlockMaxCoundByPart(PartId)
 
-                    ' AddrChipLast is the block count. With 0 the exit test BlockTotal =
-                    ' AddrChipLast would never hold after the first increment.
-                    If AddrChipLast = 0 Then
+                    ' PartBlocks is the block count. With 0 the exit test BlockTotal =
+                    ' PartBlocks would never hold after the first increment.
+                    If PartBlocks = 0 Then
                         Call ReportAlarm("   Skip blank partition " & PartId.ToString)
                         Continue For
                     End If
@@ -223,13 +221,13 @@ Partial Friend Class ClassFlash
                     BlockTotal = 0
                     For b = 0 To mDev.Md - 1
                         AddrBadCount(b) = 0
-                        AddrChip(b) = AddrStart
-                        Addr(b) = CLng(AddrStart) * SizeBlock
+                        AddrChip(b) = PartStart
+                        Addr(b) = CLng(PartStart) * SizeBlock
                     Next
 
                     Do
                         'Skip the bad block automatically, if find a bad block, please multiplicate the block with first good block.
-                        Percent = ((DbtIniStart * 100) / BlocksTotalPerChip)
+                        Percent = ((BufBlock * 100) / BlocksTotalPerChip)
                         If Percent > 100 Then Percent = 100
                         If Prog <> Percent Then
                             Prog = Percent
@@ -257,12 +255,12 @@ Partial Friend Class ClassFlash
                             Next
                         Else
                             ' Modes 0 and 1 skip bad blocks by writing the data to the next good
-                            ' block up to AddrNextPartStart. Each socket's chip position then runs
-                            ' ahead of DbtIniStart by its own skip count.
+                            ' block up to PartEnd. Each socket's chip position then runs
+                            ' ahead of BufBlock by its own skip count.
                             For b = 0 To mDev.Md - 1
                                 md2 = 2 ^ b
                                 If (md And md2) = 0 Then Continue For
-                                For ChipBlock = AddrChip(b) To AddrNextPartStart
+                                For ChipBlock = AddrChip(b) To PartEnd
                                     If mBBT(b * BlocksTotalPerChip + ChipBlock) = 0 Then
                                         AddrChip(b) = ChipBlock
                                         Addr(b) = CLng(ChipBlock) * SizeBlock
@@ -319,11 +317,11 @@ Partial Friend Class ClassFlash
                                         ' A bad block here is the last searchable one. Mode 1
                                         ' fails the socket outright. Mode 0 fails it only if
                                         ' blocks to verify plus blocks skipped exceed mDBT_Count.
-                                        If ChipBlock = AddrNextPartStart Then       '在chip的最后一块
+                                        If ChipBlock = PartEnd Then       '在chip的最后一块
                                             If mAppIni.SkipBadBlockMode = gBadBlockMode.Partition Then
                                                 md = md And (255 - md2)
                                                 mRep.Md = mRep.Md And (255 - md2)           '失败必须终止
-                                                ReportError(b, "", "适配器#" & (b + 1).ToString & ": 校验错误(EVP13), 在块 " & ChipBlock.ToString & "(" & Hex(ChipBlock) & "h), 芯片所在分区" & PartId.ToString & " 末块(" & Hex(ChipBlock) & "h)为坏块, 已没空闲块校验数据块(" & Hex(DbtIniStart) & "h)!")
+                                                ReportError(b, "", "适配器#" & (b + 1).ToString & ": 校验错误(EVP13), 在块 " & ChipBlock.ToString & "(" & Hex(ChipBlock) & "h), 芯片所在分区" & PartId.ToString & " 末块(" & Hex(ChipBlock) & "h)为坏块, 已没空闲块校验数据块(" & Hex(BufBlock) & "h)!")
 
                                                 If mRep.Md = 0 Then
                                                     ReportError("校验失败", "校验器件失败(EVP014)")
@@ -333,7 +331,7 @@ Partial Friend Class ClassFlash
                                                     Exit For    '不中止当前Pipe
                                                 End If
                                             ElseIf mAppIni.SkipBadBlockMode = gBadBlockMode.Skip Then
-                                                If AddrChipLast + AddrBadCount(b) > mDBT_Count Then
+                                                If PartBlocks + AddrBadCount(b) > mDBT_Count Then
                                                     md = md And (255 - md2)
                                                     mRep.Md = mRep.Md And (255 - md2)
                                                     ReportError(b, "", "适配器#" & (b + 1).ToString & ": 校验错误(EVP23), 在块 " & ChipBlock.ToString & "(" & Hex(ChipBlock) & "h), 末块(" & Hex(ChipBlock) & "h)为坏块，并且坏块数目共 " & AddrBadIgnoreListByte(b).Count.ToString & "块, 已没空闲块校验有效数据块(共 " & mDBT_Count.ToString & "块)!")
@@ -348,21 +346,21 @@ Partial Friend Class ClassFlash
                                         End If
                                     End If
                                 Next
-                                ' ChipBlock can exceed AddrNextPartStart only when the search loop
-                                ' ran zero times, since every last pass (block AddrNextPartStart)
+                                ' ChipBlock can exceed PartEnd only when the search loop
+                                ' ran zero times, since every last pass (block PartEnd)
                                 ' leaves by Exit For or Return. So this drops a socket already
                                 ' past the partition end, for this block only.
-                                If ChipBlock > AddrNextPartStart Then
+                                If ChipBlock > PartEnd Then
                                     md = md And (255 - md2)
                                     If md = 0 Then Exit For
                                 End If
                             Next
                         End If
-                        ' The block still counts toward AddrChipLast when no socket is left to
+                        ' The block still counts toward PartBlocks when no socket is left to
                         ' compare.
                         If md > 0 Then
                             ' Buffer block 5 with 135168-byte file blocks starts at byte 675840.
-                            AddrFile = CLng(DbtIniStart) * SizeBlockFile
+                            AddrFile = CLng(BufBlock) * SizeBlockFile
                             If OnlyIgnoreUserEcc Then
                                 For ChipBlock = 0 To PagesPerBlock - 1
                                     ' The stride is the full chip page, but only SizePage main
@@ -387,7 +385,7 @@ Partial Friend Class ClassFlash
                                 bufferfilestream.Close()
                                 ' Addresses use chip 0 geometry in bus-width units. Block 10h of
                                 ' 131072 bytes is 200000h bytes, shown as 100000h at x16.
-                                ReportError("校验失败", "校验失败(EVP05), 在缓冲区块 " & DbtIniStart.ToString & "(" & Hex(DbtIniStart) & "h), 地址 " & Hex(DbtIniStart * mDev.SizeNandBlock(0) \ (mDev.BwNand(0) \ 8)) & "h(x" & mDev.BwNand(0).ToString & ").   (" & Now.ToString & ")")
+                                ReportError("校验失败", "校验失败(EVP05), 在缓冲区块 " & BufBlock.ToString & "(" & Hex(BufBlock) & "h), 地址 " & Hex(BufBlock * mDev.SizeNandBlock(0) \ (mDev.BwNand(0) \ 8)) & "h(x" & mDev.BwNand(0).ToString & ").   (" & Now.ToString & ")")
                                 Return False
                             End If
 
@@ -396,7 +394,7 @@ Partial Friend Class ClassFlash
                                 If (md And md2) = 0 Then Continue For
                                 If (mRep.Rmd And md2) > 0 Then Continue For    '写通过继续执行
                                 mRep.Md = mRep.Md And (255 - md2)
-                                ReportError(b, "校验错误", "适配器#" & (b + 1).ToString & ": 校验错误(EVP06), 在块 " & AddrChip(b).ToString & "(" & Hex(AddrChip(b)) & "h), 地址" & Hex(AddrChip(b) * mDev.SizeNandBlock(0) \ (mDev.BwNand(0) \ 8)) & "h(x" & mDev.BwNand(0) & "). bufferblock=" & Hex(DbtIniStart) & "h 0x" & Hex(DbtIniStart * mDev.SizeNandBlock(0)))
+                                ReportError(b, "校验错误", "适配器#" & (b + 1).ToString & ": 校验错误(EVP06), 在块 " & AddrChip(b).ToString & "(" & Hex(AddrChip(b)) & "h), 地址" & Hex(AddrChip(b) * mDev.SizeNandBlock(0) \ (mDev.BwNand(0) \ 8)) & "h(x" & mDev.BwNand(0) & "). bufferblock=" & Hex(BufBlock) & "h 0x" & Hex(BufBlock * mDev.SizeNandBlock(0)))
                                 If mRep.Md = 0 Then
                                     ReportError("校验失败", "校验器件失败(EVP07)")
                                     bufferfilestream.Close()
@@ -405,12 +403,12 @@ Partial Friend Class ClassFlash
                             Next
                         End If
                         ' Every pass counts, including blocks no socket compared, so exactly
-                        ' AddrChipLast buffer blocks are consumed.
+                        ' PartBlocks buffer blocks are consumed.
                         BlockTotal += 1
-                        If BlockTotal = AddrChipLast Then Exit Do
+                        If BlockTotal = PartBlocks Then Exit Do
 
                         '-------------------------------------------------
-                        DbtIniStart += 1
+                        BufBlock += 1
                         For b = 0 To mDev.Md - 1
                             If (mRep.Md And CInt(2 ^ b)) = 0 Then Continue For
                             AddrChip(b) += 1

@@ -13,52 +13,48 @@ Partial Friend Class ClassFlash
     ''' buffer holds the good blocks back to back, the way WriteNand and VerifyNand place them.
     ''' </summary>
     Private Function ReadNandAllBlocks(ByVal CalcSum As Boolean, Optional ByVal SkipBadBlock As Boolean = False) As Boolean
-        Dim AdNoDllCalled As ModuleDLL.gRes
+        Dim res As ModuleDLL.gRes
         Dim Md As Integer
-        Dim ad, adno As Integer
+        Dim prog, adno As Integer
         '
         ReportStart(Lang("正在读取", "Reading..."), Lang("正在读取器件所有块 #" & mAppIni.AdNoOnce.ToString & " ...", "Reading. Please waiting ..."))
         '
-        Dim blockBufferSize As Integer
-        Dim start0 As Long
-        Dim start1 As Long
+        Dim blockSum As Integer
+        Dim bufAddr As Long
+        Dim chipAddr As Long
         Dim sum As Long
         Dim sum0 As Long
-        Dim blockV As Boolean
-        Dim blockSAllF As Boolean
-        Dim blockSAllZ As Boolean
+        Dim blockAllFF As Boolean
+        Dim blockAllZero As Boolean
+        Dim blockMixed As Boolean
         '
         '
         Dim buffer() As Byte
-        Dim mass(0) As Long
-        Dim massSeq(0) As Long
-        Dim massAdd(0) As Long
-        Dim massSize(0) As Long
-        Dim massSum(0) As Long
-        Dim massCount As Integer
-        Dim allsum As Long
-        Dim pb, pz, bs As Integer
+        Dim parAddrFile(0) As Long
+        Dim parBlock(0) As Long
+        Dim parAddrChip(0) As Long
+        Dim parSize(0) As Long
+        Dim parSum(0) As Long
+        Dim parCount As Integer
+        Dim firstBlock, lastBlock, i As Integer
         '
-        Dim pi As Integer
+        Dim blockCount As Integer
         Dim block As Integer
         Dim blockSize As Integer
         Dim PageSize As Integer
-        Dim sizeMain As Integer
-        Dim sizeSpare As Integer
         Dim bw As Integer
         '
-        Dim spi As Integer
+        Dim ce As Integer
         Dim prog0 As Integer
         Dim chipBlock As Integer
         Dim fsBuf As FileStream
         '
         '
         '
-        massCount = 0
-        start0 = 0
-        start1 = 0
+        parCount = 0
+        bufAddr = 0
+        chipAddr = 0
         sum = 0
-        allsum = 0
         prog0 = 0
         '
         adno = mAppIni.AdNoOnce - 1
@@ -69,127 +65,123 @@ Partial Friend Class ClassFlash
         ' Integer arithmetic: multiply, then integer-divide, then add. E.g. PulseNand 10 and a
         ' 131072-byte block give 1310720 \ 20000 = 65, plus 3000 = 3065.
         Dim timeoutFilter As Integer = mOpt.PulseNand * mDev.SizeNandBlock(0) \ 20000 + 3000
-        AdNoDllCalled = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeoutFilter)
-        AdNoDllCalled = clsDll.SetMd(Md)
-        ' Mask 1 selects chip 0 here because the loop only switches the chip for spi > 0.
+        res = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeoutFilter)
+        res = clsDll.SetMd(Md)
+        ' Mask 1 selects chip 0 here because the loop only switches the chip for ce > 0.
         clsDll.op(20, 1)
-        ' This runs before the loop assigns spi, so spi is still 0 and this opens Buffer0.buf. The
+        ' This runs before the loop assigns ce, so ce is still 0 and this opens Buffer0.buf. The
         ' loop opens the files for later chips itself.
-        fsBuf = New FileStream(mOpt.BufferPath & "\Buffer" & spi.ToString & ".buf", FileMode.OpenOrCreate, FileAccess.Write)
+        fsBuf = New FileStream(mOpt.BufferPath & "\Buffer" & ce.ToString & ".buf", FileMode.OpenOrCreate, FileAccess.Write)
         '
         '
         '
         Try
-            For spi = 0 To UBound(mDev.SizeNand)
+            For ce = 0 To UBound(mDev.SizeNand)
                 '
-                If (spi > 0) Then
-                    fsBuf = New FileStream(mOpt.BufferPath & "\Buffer" & spi.ToString & ".buf", FileMode.OpenOrCreate, FileAccess.Write)
+                If (ce > 0) Then
+                    fsBuf = New FileStream(mOpt.BufferPath & "\Buffer" & ce.ToString & ".buf", FileMode.OpenOrCreate, FileAccess.Write)
                     '
                     'Get SPI-NAND sp
-                    clsDll.op(20, (2 ^ spi))
+                    clsDll.op(20, (2 ^ ce))
                 End If
                 '
                 'Modify Partition Table, first time of the round
                 '
                 '
                 '
-                CreateNewPar(spi)
-                bw = mDev.BwNand(spi)
-                sizeMain = mDev.SizeNandMain(spi)
-                sizeSpare = mDev.SizeNandSpare(spi)
-                PageSize = mDev.SizeNandPage(spi)
-                blockSize = mDev.SizeNandBlock(spi)
-                blockBufferSize = mDev.SizeNandBlockSum(spi)
-                pb = 0
-                ' pz is an inclusive end block; pi is the block count used as the progress
-                ' divisor.
-                pz = blockBufferSize - 1
-                pi = blockBufferSize
+                CreateNewPar(ce)
+                bw = mDev.BwNand(ce)
+                PageSize = mDev.SizeNandPage(ce)
+                blockSize = mDev.SizeNandBlock(ce)
+                blockSum = mDev.SizeNandBlockSum(ce)
+                firstBlock = 0
+                lastBlock = blockSum - 1
+                blockCount = blockSum
                 '
                 If mAppIni.AccessUserBlocks Then
-                    ' Only blocks 0 to UserBlockEnd are read. pi is recomputed so progress still
-                    ' reaches 100.
-                    pz = mAppIni.UserBlockEnd
-                    pi = pz - pb + 1
-                    Call ReportAlarm("访问用户数据区域: Block " & pb.ToString & " - " & pz.ToString & ".")
+                    ' Only blocks 0 to UserBlockEnd are read. blockCount is recomputed so progress
+                    ' still reaches 100.
+                    lastBlock = mAppIni.UserBlockEnd
+                    blockCount = lastBlock - firstBlock + 1
+                    Call ReportAlarm("访问用户数据区域: Block " & firstBlock.ToString & " - " & lastBlock.ToString & ".")
                 End If
                 '
                 sum0 = 0
-                massCount = 0
-                chipBlock = pb
+                parCount = 0
+                chipBlock = firstBlock
                 '
                 'Read Block data
                 '
-                For block = pb To pz
+                For block = firstBlock To lastBlock
                     ' Report only when the whole percent changes, so the display is updated at
                     ' most about 100 times per chip.
-                    ad = (block - pb) * 100 / pi
-                    If prog0 <> ad Then
-                        prog0 = ad
-                        mRep.Prog = ad
+                    prog = (block - firstBlock) * 100 / blockCount
+                    If prog0 <> prog Then
+                        prog0 = prog
+                        mRep.Prog = prog
                         Call Report()
                     End If
                     '
-                    start0 = CLng(block) * blockSize
-                    start1 = start0
+                    bufAddr = CLng(block) * blockSize
+                    chipAddr = bufAddr
                     If SkipBadBlock Then
-                        Do While chipBlock <= pz AndAlso mBBT(adno * blockBufferSize + chipBlock) > 0
+                        Do While chipBlock <= lastBlock AndAlso mBBT(adno * blockSum + chipBlock) > 0
                             chipBlock += 1
                         Loop
-                        If chipBlock > pz Then Exit For
-                        start1 = CLng(chipBlock) * blockSize
+                        If chipBlock > lastBlock Then Exit For
+                        chipAddr = CLng(chipBlock) * blockSize
                         chipBlock += 1
                     End If
                     '
                     ReDim buffer(blockSize - 1)
-                    AdNoDllCalled = clsDll.ReadNand(buffer, start1, blockSize, PageSize, Md, mRep.Rmd)
+                    res = clsDll.ReadNand(buffer, chipAddr, blockSize, PageSize, Md, mRep.Rmd)
                     '
-                    If (isCancel(AdNoDllCalled, "ECM031")) Then
+                    If (isCancel(res, "ECM031")) Then
                         ' The address is shown in bus words: the byte offset divided by bw \ 8.
                         ' E.g. block 3 of 131072 bytes at x16 gives 60000h \ 2 = 30000h. bw must
                         ' be at least 8 or this divides by zero.
-                        Call ReportError("读取失败", "读取器件中断(ERA03), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(start0 \ (bw \ 8)) & "h(x" & bw & ").")
+                        Call ReportError("读取失败", "读取器件中断(ERA03), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(bufAddr \ (bw \ 8)) & "h(x" & bw & ").")
                         fsBuf.Flush()
                         fsBuf.Close()
                         Return False
-                    ElseIf (AdNoDllCalled <> ModuleDLL.gRes.OK) Then
-                        Call ReportError("读取失败", "读取器件失败(ERA04), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(start0 \ (bw \ 8)) & "h(x" & bw & ").")
+                    ElseIf (res <> ModuleDLL.gRes.OK) Then
+                        Call ReportError("读取失败", "读取器件失败(ERA04), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(bufAddr \ (bw \ 8)) & "h(x" & bw & ").")
                         fsBuf.Flush()
                         fsBuf.Close()
                         Return False
                     ElseIf (mRep.Rmd And Md) = 0 Then
-                        Call ReportError("读取错误", "读取器件错误(ERA05), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(start0 \ (bw \ 8)) & "h(x" & bw & ").")
+                        Call ReportError("读取错误", "读取器件错误(ERA05), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(bufAddr \ (bw \ 8)) & "h(x" & bw & ").")
                         fsBuf.Flush()
                         fsBuf.Close()
                         Return False
                     End If
                     '
-                    fsBuf.Seek(start0, SeekOrigin.Begin)
+                    fsBuf.Seek(bufAddr, SeekOrigin.Begin)
                     fsBuf.Write(buffer, 0, blockSize)
                     fsBuf.Flush()
                     '
                     '------------------------------------------------------------------------------------------
-                    blockV = False
-                    blockSAllF = False
-                    blockSAllZ = False
+                    blockAllFF = False
+                    blockAllZero = False
+                    blockMixed = False
                     '
-                    For bs = 0 To blockSize - 1
-                        If (buffer(bs) = 0) Then
-                            blockSAllF = True
-                            If (blockV) Then
-                                blockSAllZ = True
+                    For i = 0 To blockSize - 1
+                        If (buffer(i) = 0) Then
+                            blockAllZero = True
+                            If (blockAllFF) Then
+                                blockMixed = True
                             End If
-                        ElseIf (buffer(bs) = 255) Then
-                            blockV = True
-                            If (blockSAllF) Then
-                                blockSAllZ = True
+                        ElseIf (buffer(i) = 255) Then
+                            blockAllFF = True
+                            If (blockAllZero) Then
+                                blockMixed = True
                             End If
                         Else
-                            blockSAllZ = True
+                            blockMixed = True
                         End If
-                        If (blockSAllZ) Then
-                            blockSAllF = False
-                            blockV = False
+                        If (blockMixed) Then
+                            blockAllZero = False
+                            blockAllFF = False
                             Exit For
                         End If
                     Next   '
@@ -198,11 +190,11 @@ Partial Friend Class ClassFlash
                     ' blockSize * 255, e.g. 131072 * 255 = 33423360. When CalcSum is False every
                     ' per-block sum stays 0.
                     If (CalcSum) Then
-                        If (blockSAllZ) Then
-                            For bs = 0 To blockSize - 1
-                                sum = sum + buffer(bs)
+                        If (blockMixed) Then
+                            For i = 0 To blockSize - 1
+                                sum = sum + buffer(i)
                             Next
-                        ElseIf (blockSAllF) Then
+                        ElseIf (blockAllZero) Then
                             sum = 0
                         Else
                             sum = blockSize * 255
@@ -211,42 +203,40 @@ Partial Friend Class ClassFlash
                     End If
 
                     '
-                    mass(massCount) = start0
-                    massSeq(massCount) = block
-                    massAdd(massCount) = start1
-                    massSize(massCount) = blockSize
-                    massSum(massCount) = sum
+                    parAddrFile(parCount) = bufAddr
+                    parBlock(parCount) = block
+                    parAddrChip(parCount) = chipAddr
+                    parSize(parCount) = blockSize
+                    parSum(parCount) = sum
                     '
-                    massCount = massCount + 1
+                    parCount = parCount + 1
                     '
-                    ReDim Preserve mass(massCount), massSeq(massCount), massAdd(massCount), massSize(massCount)
-                    ReDim Preserve massSum(massCount)
+                    ReDim Preserve parAddrFile(parCount), parBlock(parCount), parAddrChip(parCount), parSize(parCount)
+                    ReDim Preserve parSum(parCount)
 
                 Next
                 fsBuf.Close()
                 '
-                If (massCount > 0) Then
-                    Dim pars(massCount) As String
-                    Dim par As String
-                    For bs = 0 To massCount - 1
-                        pars(bs + 1) = Hex(mass(bs)) & "," & Hex(massSeq(bs)) & "," & Hex(massAdd(bs)) & "," & Hex(massSize(bs)) & "," & Hex(massSum(bs))
+                If (parCount > 0) Then
+                    Dim pars(parCount) As String
+                    For i = 0 To parCount - 1
+                        pars(i + 1) = Hex(parAddrFile(i)) & "," & Hex(parBlock(i)) & "," & Hex(parAddrChip(i)) & "," & Hex(parSize(i)) & "," & Hex(parSum(i))
                     Next
-                    par = "ReadNand"
-                    pars(0) = mDev.Manu & "," & mDev.Device & "," & par & "," & massCount.ToString & "," & Hex(sum0)
-                    File.WriteAllLines(mOpt.BufferPath & "\Buffer" & spi.ToString & ".par", pars)
+                    pars(0) = mDev.Manu & "," & mDev.Device & ",ReadNand," & parCount.ToString & "," & Hex(sum0)
+                    File.WriteAllLines(mOpt.BufferPath & "\Buffer" & ce.ToString & ".par", pars)
                 End If
                 '
-                mOpt.ChecksumValue(spi) = HexCheckSum(spi, sum0)
+                mOpt.ChecksumValue(ce) = HexCheckSum(ce, sum0)
                 '
                 If mDev.SizeNand.Length = 1 Then
-                    Call ReportAlarm("缓冲区校验码 " & mOpt.ChecksumValue(spi))
+                    Call ReportAlarm("缓冲区校验码 " & mOpt.ChecksumValue(ce))
                     ' Rate in MB/s over the time since mRep.Times, counting the whole chip even
                     ' when only user blocks were read. E.g. 1024 blocks of 131072 bytes (128 MB)
                     ' in 64 s gives 2.00.
-                    Call ReportSuccess("读取完成", "已读取器件数据共:" & blockBufferSize.ToString & _
-                        "块, 速率:" & Format((CLng(blockSize) * blockBufferSize / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s")
+                    Call ReportSuccess("读取完成", "已读取器件数据共:" & blockSum.ToString & _
+                        "块, 速率:" & Format((CLng(blockSize) * blockSum / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s")
                 Else
-                    Call ReportAlarm("已读取器件片选" & spi.ToString & ", " & "缓冲区校验码 " & mOpt.ChecksumValue(spi))
+                    Call ReportAlarm("已读取器件片选" & ce.ToString & ", " & "缓冲区校验码 " & mOpt.ChecksumValue(ce))
                 End If
                 '
             Next
@@ -302,121 +292,113 @@ Partial Friend Class ClassFlash
     End Function
     '
     Private Function VerifyNandAllBlocks(ByVal SwapBitsOff As Boolean) As Boolean
-        Dim AdNoDllCalled As ModuleDLL.gRes
+        Dim res As ModuleDLL.gRes
         Dim Md As Integer
-        Dim xxi As Integer
+        Dim adno As Integer
         '
         ReportStart(Lang("正在校验", "Verifying..."), Lang("正在校验器件所有块 #" & mAppIni.AdNoOnce.ToString & " ...", "Verifying. Please waiting ..."))
         '
         Dim blockSize As Integer
         Dim PageSize As Integer
-        Dim sizeMain As Integer
-        Dim sizeSpare As Integer
         Dim bw As Integer
-        Dim blockBufferSize As Integer
-        Dim pb As Integer
-        Dim pz As Integer
-        Dim pi As Integer
-        Dim spi As Integer
+        Dim blockSum As Integer
+        Dim firstBlock As Integer
+        Dim lastBlock As Integer
+        Dim blockCount As Integer
+        Dim ce As Integer
         Dim prog0 As Integer
         Dim fs As FileStream
         '
-        Dim massSeq(mDev.Md - 1) As Long
-        Dim massAddr(mDev.Md - 1) As Long
-        Dim areaParaValue As Long
+        Dim chipAddr(mDev.Md - 1) As Long
+        Dim bufAddr As Long
         '
         '
         '
         prog0 = 0
-        xxi = mAppIni.AdNoOnce - 1
-        If xxi < 0 Then xxi = 0
-        Md = 2 ^ xxi
+        adno = mAppIni.AdNoOnce - 1
+        If adno < 0 Then adno = 0
+        Md = 2 ^ adno
         Dim timeoutFilter As Integer = mOpt.PulseNand * mDev.SizeNandBlock(0) \ 20000 + 3000
-        AdNoDllCalled = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeoutFilter)
-        AdNoDllCalled = clsDll.SetMd(Md)
+        res = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeoutFilter)
+        res = clsDll.SetMd(Md)
 
         clsDll.op(20, 1)
         '
-        Dim pw As Integer = mAppIni.SwBit
-        Dim pt As Integer = mAppIni.SwByte
+        Dim swBit As Integer = mAppIni.SwBit
+        Dim swByte As Integer = mAppIni.SwByte
         ' StopBySwapBits clears the bit-swap setting while the byte-swap setting is kept.
-        If mAppIni.StopBySwapBits Then pw = 0
-        Dim prv As Integer
-        Dim prt As String
-        Dim prb As Integer
-        Dim pp As Integer
-        ' This is the same pre-loop open with spi still 0. It sits outside the Try, so a missing
+        If mAppIni.StopBySwapBits Then swBit = 0
+        Dim prog As Integer
+        Dim rateText As String
+        Dim block As Integer
+        ' This is the same pre-loop open with ce still 0. It sits outside the Try, so a missing
         ' Buffer0.buf throws to the caller instead of reaching the EVA00 report.
-        fs = New FileStream(mOpt.BufferPath & "\Buffer" & spi.ToString & ".buf", FileMode.Open, FileAccess.Read, FileShare.Read)
+        fs = New FileStream(mOpt.BufferPath & "\Buffer" & ce.ToString & ".buf", FileMode.Open, FileAccess.Read, FileShare.Read)
         '
         '
         '
         Try
-            For spi = 0 To UBound(mDev.SizeNand)
-                If (spi > 0) Then
-                    fs = New FileStream(mOpt.BufferPath & "\Buffer" & spi.ToString & ".buf", FileMode.Open, FileAccess.Read, FileShare.Read)
-                    clsDll.op(20, (2 ^ spi))
+            For ce = 0 To UBound(mDev.SizeNand)
+                If (ce > 0) Then
+                    fs = New FileStream(mOpt.BufferPath & "\Buffer" & ce.ToString & ".buf", FileMode.Open, FileAccess.Read, FileShare.Read)
+                    clsDll.op(20, (2 ^ ce))
                 End If
                 '
-                bw = mDev.BwNand(spi)
-                sizeMain = mDev.SizeNandMain(spi)
-                sizeSpare = mDev.SizeNandSpare(spi)
-                PageSize = mDev.SizeNandPage(spi)
-                blockSize = mDev.SizeNandBlock(spi)
-                blockBufferSize = mDev.SizeNandBlockSum(spi)
+                bw = mDev.BwNand(ce)
+                PageSize = mDev.SizeNandPage(ce)
+                blockSize = mDev.SizeNandBlock(ce)
+                blockSum = mDev.SizeNandBlockSum(ce)
                 '
                 'Modify Partition Table, first time of the round
                 '
-                pp = blockSize \ PageSize
-                pb = 0
-                pz = blockBufferSize - 1
-                pi = blockBufferSize
+                firstBlock = 0
+                lastBlock = blockSum - 1
+                blockCount = blockSum
                 '
                 If mAppIni.AccessUserBlocks Then
-                    pz = mAppIni.UserBlockEnd
-                    pi = pz - pb + 1
+                    lastBlock = mAppIni.UserBlockEnd
+                    blockCount = lastBlock - firstBlock + 1
                 End If
                 '
                 '
                 '
-                For prb = pb To pz
-                    prv = (prb - pb) * 100 / pi
-                    If prog0 <> prv Then
-                        prog0 = prv
-                        mRep.Prog = prv
+                For block = firstBlock To lastBlock
+                    prog = (block - firstBlock) * 100 / blockCount
+                    If prog0 <> prog Then
+                        prog0 = prog
+                        mRep.Prog = prog
                         Call Report()
                     End If
                     '
-                    massSeq(xxi) = prb
-                    massAddr(xxi) = CLng(prb) * blockSize
+                    chipAddr(adno) = CLng(block) * blockSize
                     ' Byte offset into the buffer file, matching the layout ReadNandAllBlocks
                     ' writes.
-                    areaParaValue = CLng(prb) * blockSize
-                    AdNoDllCalled = clsDll.VerifyNand(fs, areaParaValue, massAddr, blockSize, _
-                        PageSize, Md, mRep.Rmd, pw, pt)
+                    bufAddr = CLng(block) * blockSize
+                    res = clsDll.VerifyNand(fs, bufAddr, chipAddr, blockSize, _
+                        PageSize, Md, mRep.Rmd, swBit, swByte)
                     '
-                    If (isCancel(AdNoDllCalled, "ECM032")) Then
-                        Call ReportError("校验失败", "校验器件中断(EVA13), 在块 " & prb.ToString & "(" & Hex(prb) & "h), 地址 " & Hex(massAddr(xxi) \ (bw \ 8)) & "h(x" & bw & ").")
+                    If (isCancel(res, "ECM032")) Then
+                        Call ReportError("校验失败", "校验器件中断(EVA13), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(chipAddr(adno) \ (bw \ 8)) & "h(x" & bw & ").")
                         fs.Close()
                         Return False
-                    ElseIf (AdNoDllCalled <> ModuleDLL.gRes.OK) Then
+                    ElseIf (res <> ModuleDLL.gRes.OK) Then
                         fs.Close()
-                        Call ReportError("校验失败", "校验失败(EVA14), 在块 " & prb.ToString & "(" & Hex(prb) & "h), 地址 " & Hex(massAddr(xxi) \ (bw \ 8)) & "h(x" & bw & ").")
+                        Call ReportError("校验失败", "校验失败(EVA14), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(chipAddr(adno) \ (bw \ 8)) & "h(x" & bw & ").")
                         Return False
                     ElseIf (mRep.Rmd And Md) = 0 Then
-                        Call ReportError("校验错误", "校验器件错误(EVA15), 在块 " & prb.ToString & "(" & Hex(prb) & "h), 地址 " & Hex(massAddr(xxi) \ (bw \ 8)) & "h(x" & bw & ").")
+                        Call ReportError("校验错误", "校验器件错误(EVA15), 在块 " & block.ToString & "(" & Hex(block) & "h), 地址 " & Hex(chipAddr(adno) \ (bw \ 8)) & "h(x" & bw & ").")
                         fs.Close()
                         Return False
                     End If
                 Next
                 fs.Close()
                 '
-                prt = ", 有效数据共:" & blockBufferSize.ToString & _
-                        "块, 速率:" & Format((CLng(blockSize) * blockBufferSize / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s"
+                rateText = ", 有效数据共:" & blockSum.ToString & _
+                        "块, 速率:" & Format((CLng(blockSize) * blockSum / 1024 ^ 2) / ((My.Computer.Clock.TickCount - mRep.Times) / 1000.0F), "#0.00") & "MB/s"
                 If mDev.SizeNand.Length = 1 Then
-                    ReportSuccess("校验完成", "校验器件完成" & prt)
+                    ReportSuccess("校验完成", "校验器件完成" & rateText)
                 Else
-                    Call ReportAlarm("成功校验片选" & spi.ToString & prt)
+                    Call ReportAlarm("成功校验片选" & ce.ToString & rateText)
                 End If
             Next
             If mDev.SizeNand.Length > 1 Then
@@ -507,22 +489,21 @@ Partial Friend Class ClassFlash
         Dim bufPart As FileInfo
         Dim fileLen As Long
         Dim bufferPart() As Byte
-        Dim fsP As ArrayList
-        Dim csP As ArrayList
-        Dim fsS As ArrayList
-        Dim bsP As ArrayList
-        Dim bbP As ArrayList
-        Dim zC As ArrayList
+        Dim startList As ArrayList
+        Dim endList As ArrayList
+        Dim dataList As ArrayList
+        Dim partList As ArrayList
+        Dim spareList As ArrayList
         '
-        Dim fs1 As Long
-        Dim cs1 As Long
-        Dim fs2 As Long
-        Dim bs1 As Long
-        Dim bb1 As Long
+        Dim startBlock As Long
+        Dim endBlock As Long
+        Dim dataBlocks As Long
+        Dim partBlocks As Long
+        Dim spareBlocks As Long
         '
         Dim xi As Integer
         Dim xx As Integer
-        Dim xxi As Integer
+        Dim lastBlock As Integer
         Dim pCount As Integer
 
         Try
@@ -554,14 +535,13 @@ Partial Friend Class ClassFlash
             bufferPart = My.Computer.FileSystem.ReadAllBytes(fileName)
 
             '
-            fsP = New ArrayList
-            csP = New ArrayList
-            fsS = New ArrayList
-            bsP = New ArrayList
-            bbP = New ArrayList
-            zC = New ArrayList
+            startList = New ArrayList
+            endList = New ArrayList
+            dataList = New ArrayList
+            partList = New ArrayList
+            spareList = New ArrayList
             '
-            xxi = mDev.SizeNandBlockSum(0) - 1
+            lastBlock = mDev.SizeNandBlockSum(0) - 1
             '
             '
             '
@@ -587,29 +567,29 @@ Partial Friend Class ClassFlash
                     Exit Do
                 End If
                 '
-                fs1 = BitConverter.ToInt32(bufferPart, xi)
-                cs1 = BitConverter.ToInt32(bufferPart, xi + 4)
-                fs2 = BitConverter.ToInt32(bufferPart, xi + 8)
-                bs1 = cs1 - fs1 + 1
-                bb1 = bs1 - fs2
+                startBlock = BitConverter.ToInt32(bufferPart, xi)
+                endBlock = BitConverter.ToInt32(bufferPart, xi + 4)
+                dataBlocks = BitConverter.ToInt32(bufferPart, xi + 8)
+                partBlocks = endBlock - startBlock + 1
+                spareBlocks = partBlocks - dataBlocks
                 '
-                If fs1 > cs1 Or fs2 > bs1 Or cs1 > xxi Or fs1 > xxi Then
+                If startBlock > endBlock Or dataBlocks > partBlocks Or endBlock > lastBlock Or startBlock > lastBlock Then
                     reStr = Lang("分区表数据格式不正确(EPT03)! " _
                                & "请打开有效的分区表文件... ", _
                                 "The Partition Table data format is not correct(EPT03). " _
                                & "Please open a valid Partition Table file. ")
-                    reStr = reStr & vbCrLf & "  (" & Hex(fs1) & " - " & Hex(cs1) & " = " & Hex(bs1) & " * " & Hex(fs2) & " # " & Hex(xxi) & ")"
+                    reStr = reStr & vbCrLf & "  (" & Hex(startBlock) & " - " & Hex(endBlock) & " = " & Hex(partBlocks) & " * " & Hex(dataBlocks) & " # " & Hex(lastBlock) & ")"
                     GetPartTableByNormal = False
                     Exit Function
                 End If
-                fsP.Add(fs1)
-                csP.Add(cs1)
-                fsS.Add(fs2)
-                bsP.Add(bs1)
-                bbP.Add(bb1)
+                startList.Add(startBlock)
+                endList.Add(endBlock)
+                dataList.Add(dataBlocks)
+                partList.Add(partBlocks)
+                spareList.Add(spareBlocks)
                 xi = xi + 16
             Loop
-            If fsP.Count = 0 Then
+            If startList.Count = 0 Then
                 reStr = Lang("分区表数据格式不正确(EPT04)! " _
                           & "请打开有效的分区表文件... ",
                             "The Partition Table data format is not correct(EPT04). " _
@@ -619,17 +599,17 @@ Partial Friend Class ClassFlash
             End If
             '
             '
-            pCount = fsP.Count
+            pCount = startList.Count
             ' part is ByRef, so the caller's array is replaced. mPartLen must be at least 6 for
             ' the six slots per record to stay apart.
             ReDim part(pCount * mPartLen - 1)
-            For xi = 0 To fsP.Count - 1
-                part(xi * mPartLen) = fsP(xi)
-                part(1 + xi * mPartLen) = csP(xi)
-                part(2 + xi * mPartLen) = fsS(xi)
-                part(3 + xi * mPartLen) = bsP(xi)
-                part(4 + xi * mPartLen) = bbP(xi)
-                part(5 + xi * mPartLen) = fsP(xi)
+            For xi = 0 To startList.Count - 1
+                part(xi * mPartLen) = startList(xi)
+                part(1 + xi * mPartLen) = endList(xi)
+                part(2 + xi * mPartLen) = dataList(xi)
+                part(3 + xi * mPartLen) = partList(xi)
+                part(4 + xi * mPartLen) = spareList(xi)
+                part(5 + xi * mPartLen) = startList(xi)
                 If xi = 0 Then
                     ' The header row goes out once, before the first partition. The log copy is
                     ' kept only in mass mode.
@@ -669,7 +649,6 @@ Partial Friend Class ClassFlash
     End Function
 
     Public Function GetUbaInfoByScanBuffer(ByRef dbt_ff As Integer(), ByRef partTable As Integer()) As Boolean
-        Dim md As ModuleDLL.gRes = ModuleDLL.gRes.OK
         Dim xi As Integer
         Dim xp As Integer
         Dim prog As Integer
@@ -679,10 +658,8 @@ Partial Friend Class ClassFlash
         '
         Dim fsBuf As New FileStream(mOpt.BufferPath & "\Buffer0.buf", FileMode.Open, FileAccess.Read, FileShare.Read)
         Try
-            Dim bw As Integer = mDev.BwNand(0)
-            Dim pageSize As Integer = mDev.SizeNandPage(0)
             blockSize = mDev.SizeNandBlock(0)
-            Dim blockBufferSize As Integer = mDev.SizeNandBlockSum(0)
+            Dim blockSum As Integer = mDev.SizeNandBlockSum(0)
 
             Dim arrBuf() As Byte = New Byte(blockSize - 1) {}
             Dim blockCount As Integer
@@ -690,11 +667,11 @@ Partial Friend Class ClassFlash
             Array.Clear(arrBuf, 0, blockSize)
 
             '
-            ReDim dbt_ff(blockBufferSize - 1)
-            Array.Clear(dbt_ff, 0, blockBufferSize)
+            ReDim dbt_ff(blockSum - 1)
+            Array.Clear(dbt_ff, 0, blockSum)
             blockCount = 0
-            For xp = 0 To blockBufferSize - 1
-                prog = xp * 100 / blockBufferSize
+            For xp = 0 To blockSum - 1
+                prog = xp * 100 / blockSum
                 If prog > 100 Then prog = 100
 
                 If prog0 <> prog Then
