@@ -22,7 +22,7 @@ Partial Class ClassFlash
 #Region "Check Bad Block"
 
     '-------------------------------------------------------------------------------
-    'BadBlockCheck
+    'BlankCheck
     '-------------------------------------------------------------------------------
     Private Function BlankNand() As Boolean
         Dim prog, old_prog As Integer
@@ -32,12 +32,11 @@ Partial Class ClassFlash
         Dim res As gRes = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeout)
         res = clsDll.SetMd(mRep.Md)
 
-        Dim bit, md, pd, bw, size_main, size_spare, page_size, block_size, block_sum, page, block, block_end As Integer
+        Dim bit, md, pd, bw, page_size, block_size, block_sum, page, block As Integer
         Dim adr, block_adr(mDev.Md - 1), srcadr(mDev.Md - 1) As Long
         Dim l, m As Integer
         Dim addr4(0) As String
         Dim bbar(mDev.Md - 1) As ArrayList
-        Dim byteCountArrayList As New ArrayList
         For m = 0 To mDev.Md - 1
             bbar(m) = New ArrayList()
         Next
@@ -45,23 +44,18 @@ Partial Class ClassFlash
             For pd = 0 To mDev.SizeNand.Length - 1
                 clsDll.op(&H14, 2 ^ pd)
                 bw = mDev.BwNand(pd)
-                size_main = mDev.SizeNandMain(pd)
-                size_spare = mDev.SizeNandSpare(pd)
                 page_size = mDev.SizeNandPage(pd)
                 block_size = mDev.SizeNandBlock(pd)
                 block_sum = mDev.SizeNandBlockSum(pd)
 
                 page = 0
                 block = 0
-                block_end = block_sum - 1
 
                 adr = 0
                 For m = 0 To mDev.Md - 1
                     block_adr(m) = block
                     srcadr(m) = block * block_size
                 Next
-                Dim rstr As String
-                rstr = ""
                 Do
                     prog = adr * 100 / block_sum
                     If old_prog <> prog Then
@@ -173,9 +167,9 @@ Partial Class ClassFlash
 
         Try
 
-            Dim str As String, bbStart As String, addr4() As String, adr As Integer, adrEnd As Integer
+            Dim str As String, noBadSockets As String, addr4() As String, adr As Integer, adrEnd As Integer
             Dim i As Integer, bit As Integer
-            bbStart = ""
+            noBadSockets = ""
             Dim bbNum As Integer = 0
 
             For i = 0 To mDev.Md - 1
@@ -184,7 +178,7 @@ Partial Class ClassFlash
                 If bbCheck Then
 
                     If bbAll(i).Count = 0 Then
-                        bbStart = bbStart & "#" & (i + 1).ToString & ", "
+                        noBadSockets = noBadSockets & "#" & (i + 1).ToString & ", "
                         Continue For
                     End If
 
@@ -263,9 +257,9 @@ Partial Class ClassFlash
                     End If
                 End If
             Next
-            If bbStart <> "" Then
-                bbStart = Microsoft.VisualBasic.Left(bbStart, bbStart.Length - 2)
-                ReportAlarm("适配器 " + bbStart + ": 芯片没有坏块")
+            If noBadSockets <> "" Then
+                noBadSockets = Microsoft.VisualBasic.Left(noBadSockets, noBadSockets.Length - 2)
+                ReportAlarm("适配器 " + noBadSockets + ": 芯片没有坏块")
             End If
             Return True
         Catch ex As Exception
@@ -294,12 +288,12 @@ Partial Class ClassFlash
             Dim adr(7) As Long
 
 
-            Dim block, page_num, block_num, block_end, status As Integer
+            Dim block, page_num, block_num, block_end, prog As Integer
             Dim old_prog As Integer
             old_prog = -1
 
 
-            Dim erase_data(63), bf(63) As Byte
+            Dim erase_data(63), eraseStatus(63) As Byte
 
             Dim bbar(7), newbbar(7) As ArrayList
             For i = 0 To mDev.Md - 1
@@ -321,10 +315,10 @@ Partial Class ClassFlash
                 block_end = block_sum - 1
 
                 For block = 0 To block_end Step block_num
-                    status = (block + block_num) * 100 / block_sum
-                    If old_prog <> status Then
-                        old_prog = status
-                        mRep.Prog = status
+                    prog = (block + block_num) * 100 / block_sum
+                    If old_prog <> prog Then
+                        old_prog = prog
+                        mRep.Prog = prog
                         Report()
                     End If
                     If (block + block_num) > block_end Then block_num = block_end - block + 1
@@ -339,8 +333,8 @@ Partial Class ClassFlash
                             End If
                         Next
                     Next
-                    bf = New Byte(63) {}
-                    res = clsDll.EraseNandBlock(block, block_num, block_size, page_size, mRep.Md, erase_data, bf)
+                    eraseStatus = New Byte(63) {}
+                    res = clsDll.EraseNandBlock(block, block_num, block_size, page_size, mRep.Md, erase_data, eraseStatus)
                     If isCancel(res, "ECM017") Then
                         Return False
                     End If
@@ -354,7 +348,7 @@ Partial Class ClassFlash
                             bit = 2 ^ m
                             If (mRep.Md And bit) = 0 Then Continue For
                             adr(m) = block + li
-                            If (bf(li) And bit) = 0 Then
+                            If (eraseStatus(li) And bit) = 0 Then
                                 If mBBT(m * block_sum + adr(m)) = 0 Then
                                     mBBT(m * block_sum + adr(m)) = 1
                                     newbbar(m).Add(Hex(adr(m)))
@@ -368,17 +362,17 @@ Partial Class ClassFlash
                 If Not CheckNandBadBlockOverrun(pd, displayBb, bbar) Then Return False
 
                 Dim bbdata(mDev.Md - 1) As Long
-                Dim wf_page_size, wf_page_num As Integer
+                Dim wf_page_size, wf_block_size As Integer
                 Dim wf_data() As Byte
                 page_num = block_size \ page_size
                 If mDev.SizeNandSpare(pd) = 0 Then
                     wf_page_size = page_size + 64
-                    wf_page_num = wf_page_size * page_num
+                    wf_block_size = wf_page_size * page_num
                 Else
                     wf_page_size = page_size
-                    wf_page_num = block_size
+                    wf_block_size = block_size
                 End If
-                ReDim wf_data(wf_page_num - 1)
+                ReDim wf_data(wf_block_size - 1)
 
                 timeout = mOpt.PulseNand * mDev.SizeNandBlock(0) \ 20000 + 3000
                 clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeout)
@@ -394,8 +388,8 @@ Partial Class ClassFlash
                     clsDll.SetMd(bit)
                     clsDll.op(&H14, 2 ^ pd)
                     For Each li In bb
-                        bbdata(m) = CLng(li) * wf_page_num
-                        res = clsDll.WriteNand(wf_data, bbdata, wf_page_num, wf_page_size, bit, mRep.Rmd)
+                        bbdata(m) = CLng(li) * wf_block_size
+                        res = clsDll.WriteNand(wf_data, bbdata, wf_block_size, wf_page_size, bit, mRep.Rmd)
                         ReportAlarm("适配器#" & (m + 1).ToString & ": 坏块 " & li.ToString & " (" & _
                                      Hex(li) & "h), Addr=" & Hex(bbdata(m)) & "h")
                         If isCancel(res) Then Return False
@@ -420,25 +414,22 @@ Partial Class ClassFlash
         clsDll.op(&H14, &H1)
 
 
-        Dim bit, md, bw, size_main, size_spare, page_size, block_size, block_sum, page As Integer
+        Dim bit, md, bw, page_size, block_size, block_sum, block As Integer
         Dim adr(mDev.Md - 1), srcadr(mDev.Md - 1) As Long
         Dim l, m As Integer
-        Dim addr4(0) As String
         Dim bbar(mDev.Md - 1), bbErrorarr(mDev.Md - 1) As ArrayList
         For m = 0 To mDev.Md - 1
             bbar(m) = New ArrayList()
             bbErrorarr(m) = New ArrayList()
         Next
 
-        Dim sb, sBit As Integer
-        sb = mAppIni.SwByte
-        sBit = mAppIni.SwBit
-        If mAppIni.StopBySwapBits Then sBit = 0
+        Dim swByte, swBit As Integer
+        swByte = mAppIni.SwByte
+        swBit = mAppIni.SwBit
+        If mAppIni.StopBySwapBits Then swBit = 0
 
         l = 0
         bw = mDev.BwNand(l)
-        size_main = mDev.SizeNandMain(l)
-        size_spare = mDev.SizeNandSpare(l)
         page_size = mDev.SizeNandPage(l)
         block_size = mDev.SizeNandBlock(l)
         block_sum = mDev.SizeNandBlockSum(l)
@@ -450,7 +441,7 @@ Partial Class ClassFlash
         Next
 
         rmd = mRep.Md
-        For page = blockStart To blockEnd
+        For block = blockStart To blockEnd
 
             md = smd
             For l = 0 To mDev.Md - 1
@@ -458,25 +449,25 @@ Partial Class ClassFlash
                 If (md And bit) = 0 Then
                     Continue For
                 End If
-                If mBBT(l * block_sum + page) = 0 Then
-                    adr(l) = page
-                    srcadr(l) = page * block_size
+                If mBBT(l * block_sum + block) = 0 Then
+                    adr(l) = block
+                    srcadr(l) = block * block_size
                 Else
                     md = md And (&HFF - bit)
-                    bbar(l).Add(Hex(page))
-                    ReportAlarm("适配器#" & (l + 1).ToString & ": 跳过坏块, 在块 " & CStr(page) & "(" & Hex(page) & "h).")
+                    bbar(l).Add(Hex(block))
+                    ReportAlarm("适配器#" & (l + 1).ToString & ": 跳过坏块, 在块 " & CStr(block) & "(" & Hex(block) & "h).")
 
                 End If
             Next
             If md > 0 Then
-                res = clsDll.BlankNand(srcadr, block_size, page_size, md, mRep.Rmd, sBit, sb)
+                res = clsDll.BlankNand(srcadr, block_size, page_size, md, mRep.Rmd, swBit, swByte)
 
                 If isCancel(res, "ECM039") Then
                     Return False
                 End If
                 If res <> 1 Then
-                    ReportError("查空错误", "查空操作错误(EBA05)" & CalcAdNo(md) & ", 在块 " & page.ToString & "(" & Hex(page) & _
-                                "h), 地址 " & Hex(page * block_size \ (bw \ 8)) & "h(x" & bw.ToString & ").")
+                    ReportError("查空错误", "查空操作错误(EBA05)" & CalcAdNo(md) & ", 在块 " & block.ToString & "(" & Hex(block) & _
+                                "h), 地址 " & Hex(block * block_size \ (bw \ 8)) & "h(x" & bw.ToString & ").")
                     Return False
                 End If
 
@@ -484,8 +475,8 @@ Partial Class ClassFlash
                     bit = 2 ^ l
                     If (md And bit) = 0 Or (mRep.Rmd And bit) > 0 Then Continue For
                     rmd = rmd And (&HFF - bit)
-                    bbErrorarr(l).Add(Hex(page))
-                    If bbErrorarr(l).Count <= 3 Then blockErr(l) &= page.ToString & ","
+                    bbErrorarr(l).Add(Hex(block))
+                    If bbErrorarr(l).Count <= 3 Then blockErr(l) &= block.ToString & ","
                 Next
             End If
         Next
@@ -501,9 +492,9 @@ Partial Class ClassFlash
 
     Private Function BlankNandBlock0() As Boolean
         ReportStart(lang("正在查空", "Blank check"), "正在查空器件" & CalcAdNo(mRep.Md) & " ...")
-        Dim l As Integer, bit As Integer, rmd As Integer, b() As String
-        ReDim b(mDev.Md - 1)
-        Dim res As Boolean = BlankBlockRange(0, &H1E, mRep.Md, rmd, b)
+        Dim l As Integer, bit As Integer, rmd As Integer, blockErr() As String
+        ReDim blockErr(mDev.Md - 1)
+        Dim res As Boolean = BlankBlockRange(0, &H1E, mRep.Md, rmd, blockErr)
         If Not res Then
             If mCancel = False Then
                 ReportError("烧录错误", "查空操作失败(EBB00)")
@@ -530,7 +521,7 @@ Partial Class ClassFlash
                         Continue For
                     End If
                     If (mRep.Md And bit) > 0 And (rmd And bit) = 0 Then
-                        ReportError(l, "查空错误", "适配器#" & (l + 1).ToString & ": 查空错误(EBB02)，在块 " & b(l))
+                        ReportError(l, "查空错误", "适配器#" & (l + 1).ToString & ": 查空错误(EBB02)，在块 " & blockErr(l))
                         newMd = newMd Or bit
                         mMdErrorByBlank = mMdErrorByBlank Or bit
                     End If

@@ -37,7 +37,7 @@ Partial Friend Class ClassFlash
 
         ' Eight bytes per block. For example, 1024 blocks gives 8192 bytes, indices 0 to 8191.
         ReDim mBBT(CInt(mDev.SizeNandBlockSum(0) * &H8L) - 1)
-        ReDim mBadBlcoks(7)
+        ReDim mBadBlocks(7)
 
         Dim ResDll As Integer '电源返回值
         If res And mAppIni.CheckId Then                         '检查器件ID
@@ -174,9 +174,9 @@ Partial Friend Class ClassFlash
             ' Eight counters, indices 0 to 7. They are reset once per mass session, not on each
             ' pass.
             ReDim mErrorMassCont(7)
-            Dim IntFlash = 0 '批量编程次数
+            Dim passCount = 0 '批量编程次数
             Do
-                If IntFlash = 0 Then
+                If passCount = 0 Then
                     ReportStartMass("开始量产", "开始量产烧录 " & mDev.Device & ", " & gcAppName _
                                     & " …   (" & Now.ToString & ")")
                 Else
@@ -201,7 +201,7 @@ Partial Friend Class ClassFlash
                 mMdErrorByBlank = 0 '取消标记故障号用于适配器量产烧录计数
 
                 res = AutoRun()
-                IntFlash += 1
+                passCount += 1
 
                 ' Every pass is closed with StopProgram before the loop decides whether to
                 ' continue.

@@ -38,10 +38,10 @@ Partial Friend Class ClassFlash
                 md = 2 ^ t
                 If (mRep.Md And md) = 0 Then Continue For
                 ' mBBT holds BlocksTotalPerChip entries per socket back to back, socket t starting
-                ' at t * BlocksTotalPerChip. Nonzero marks a bad block. mBadBlcoks accumulates and
+                ' at t * BlocksTotalPerChip. Nonzero marks a bad block. mBadBlocks accumulates and
                 ' is not reset here.
                 If mBBT(t * BlocksTotalPerChip + i) > 0 Then
-                    mBadBlcoks(t) += 1
+                    mBadBlocks(t) += 1
                     FailMd = FailMd Or md
                 End If
             Next

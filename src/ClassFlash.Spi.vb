@@ -120,7 +120,6 @@ Partial Friend Class ClassFlash
     ''' </summary>
     Private Function SpiNandLockReg() As Boolean
 
-        Dim s As String = ""
         Dim i As Integer
         Dim sk As Integer
 
@@ -161,8 +160,6 @@ Partial Friend Class ClassFlash
             clsDll.Op(23, mSpiReg(8 * i + 1))
             clsDll.Op(10, 1)
 
-            s = s & CStr(i + 1) & ":" & "1F A0 " & Hex00(mSpiReg(8 * i)) & " 1F B0 " & Hex00(mSpiReg(8 * i + 1)) & ","
-
         Next
 
         Return True
@@ -185,7 +182,6 @@ Partial Friend Class ClassFlash
         Return bOk
     End Function
     Private Function SpiNandUnlock_ECCB019(ByVal smd As Integer, ByVal eccEn As Boolean) As Boolean
-        Dim st As String = Hex(smd) & ":FF 1F A0 00 1F B0"
         clsDll.Op(10, 1)
         clsDll.Op(35, smd)
         clsDll.Op(10, 0)
@@ -216,10 +212,8 @@ Partial Friend Class ClassFlash
         ' eccEn changes only bit 4 of the B0h value: 19h with ECC and 09h without.
         If eccEn Then
             clsDll.Op(23, &H19)
-            st = st & "19..."
         Else
             clsDll.Op(23, &H9)
-            st = st & "09..."
         End If
         clsDll.Op(10, 1)
         Return True

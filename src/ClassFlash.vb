@@ -25,7 +25,7 @@ Partial Friend Class ClassFlash
     Private mPsn(7) As String
 
     Private mBBT() As Byte
-    Private mBadBlcoks(7) As Integer
+    Private mBadBlocks(7) As Integer
     Private mParData00FF01(7, 0) As Integer
     Private mErrorByAdapter As Boolean = False
     Private mMdErrorByCid As Integer

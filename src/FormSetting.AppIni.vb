@@ -430,8 +430,8 @@ Partial Public Class FormSetting
 
     Private Function CheckAppIni() As Boolean
         '封装增加功能
-        Dim mFormInfo As New FormInfo
-        mFormInfo.Text = "警告"
+        Dim infoForm As New FormInfo
+        infoForm.Text = "警告"
         Dim Info As String = ""
         Dim isCtrlC As Boolean = False
         '根据报错的严重性排序, 最严重的优先报告, 选择最后有效
@@ -498,20 +498,19 @@ Partial Public Class FormSetting
         End If
 
         If Info <> "" Then
-            mFormInfo.Info = Info
+            infoForm.Info = Info
             ' The message box is locked and shown without a list. It blocks until it is closed.
-            mFormInfo.Lock = True
-            mFormInfo.ListVisible = False
-            mFormInfo.ShowDialog()
-            mFormInfo.Dispose()
+            infoForm.Lock = True
+            infoForm.ListVisible = False
+            infoForm.ShowDialog()
+            infoForm.Dispose()
             ' isCtrlC stays False, so any message ends in False whatever button is pressed.
-            If isCtrlC = True And (mFormInfo.Yes = True Or mFormInfo.Ok = True) Then
+            If isCtrlC = True And (infoForm.Yes = True Or infoForm.Ok = True) Then
             Else
                 Return False
             End If
         End If
-        Dim File As String = ""
-        mFormInfo.Dispose()
+        infoForm.Dispose()
 
         Return True
     End Function

@@ -404,12 +404,12 @@ Partial Public Class FormSetting
     End Sub
     Private Sub TextBoxBadBlockMarkPage_TextChanged(sender As Object, e As EventArgs) Handles TextBoxBadBlockMarkPage.TextChanged
         Dim value As Integer, count As Integer
-        Dim spareOffset As String
+        Dim pageText As String
         If mBusy Or mDev.SizeNandBlock Is Nothing Then Exit Sub
         mBusy = True
-        spareOffset = Me.TextBoxBadBlockMarkPage.Text.Trim
+        pageText = Me.TextBoxBadBlockMarkPage.Text.Trim
         ' Text that is not a number that fits in an Integer is left for CheckAppIni to turn away.
-        If Integer.TryParse(spareOffset, value) Then
+        If Integer.TryParse(pageText, value) Then
             ' Pages per block, using integer division on the first device entry. For example, a
             ' 131072-byte block with 2048-byte pages gives 64, so 63 is the highest index
             ' accepted.

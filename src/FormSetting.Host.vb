@@ -127,7 +127,7 @@ Partial Public Class FormSetting
 
     Public Sub UpdateAppDevOpt()
         Try
-            Dim BitByPageByBlock As Integer
+            Dim mainSize As Integer
             Dim SwBit As Integer
             Dim SwByte As Integer
             Dim BadBlockMaxCound As Integer
@@ -145,11 +145,11 @@ Partial Public Class FormSetting
                 .StopIdv = mDev.IdDevNand
                 .UserBlockEnd = mDev.SizeNandBlockSum(0) - 1
 
-                BitByPageByBlock = mDev.SizeNandMain(0)
-                If BitByPageByBlock = 512 Then
-                    .BadBlockMarkAddr = BitByPageByBlock + 5
+                mainSize = mDev.SizeNandMain(0)
+                If mainSize = 512 Then
+                    .BadBlockMarkAddr = mainSize + 5
                 Else
-                    .BadBlockMarkAddr = BitByPageByBlock
+                    .BadBlockMarkAddr = mainSize
                 End If
                 .BadBlockMarkValue = -1
                 .BadBlockMarkPage = 1
@@ -189,17 +189,12 @@ Partial Public Class FormSetting
     End Sub
     Public ReadOnly Property AddOper() As String
         Get
-            Dim oper As String
-            oper = ""
-            Return oper
+            Return ""
         End Get
     End Property
     Public ReadOnly Property DecOper() As String
         Get
-            Dim oper As String
-            oper = ""
-            oper = "tsbScanMaster//tsbScanMaster"
-            Return oper
+            Return "tsbScanMaster//tsbScanMaster"
         End Get
     End Property
     Public WriteOnly Property ShowType() As String

@@ -666,7 +666,7 @@ Module ModuleApp
     ''' Computes default bit-error, sector-size and bad-block limits from the chip geometry. A
     ''' blockFormat other than "X" can then override them.
     ''' </summary>
-    Public Function GetInitSwbit(ByVal sizeNand As Long, ByVal sizePage As Long, ByVal blockSum As Long, ByVal blockFormat As String, ByRef swBit As Integer, ByRef swByte As Integer, ByRef badBlcokMax As Integer) As Boolean
+    Public Function GetInitSwbit(ByVal sizeNand As Long, ByVal sizePage As Long, ByVal blockSum As Long, ByVal blockFormat As String, ByRef swBit As Integer, ByRef swByte As Integer, ByRef badBlockMax As Integer) As Boolean
         ' size: /1024
         ' format:0/4+0;8/8+0,x
         Dim s1(), s2() As String
@@ -723,18 +723,18 @@ Module ModuleApp
         End If
 
         If sizeNand < 276824064 Then
-            badBlcokMax = 20
+            badBlockMax = 20
         ElseIf sizeNand < 553648128 Then
-            badBlcokMax = 40
+            badBlockMax = 40
         Else
-            badBlcokMax = 82
+            badBlockMax = 82
         End If
         ' Replaces the size-tiered value with blockSum / 50, rounded to the nearest integer. For
         ' example, 2048 blocks gives 41, while the integer division in ReadAppIni gives 40.
-        badBlcokMax = blockSum / 50
+        badBlockMax = blockSum / 50
 
         ' A format "a/b+c" overrides all three results: "8/512+40" gives swBit 8, swByte 512 and
-        ' badBlcokMax 40. Without "+c" the computed maximum stays, and with no "/" nothing is
+        ' badBlockMax 40. Without "+c" the computed maximum stays, and with no "/" nothing is
         ' overridden. Non-numeric parts throw InvalidCastException.
         If blockFormat <> "X" Then ' format 0/4+32
             s1 = Split(blockFormat, "/")
@@ -742,7 +742,7 @@ Module ModuleApp
                 swBit = s1(0)
                 s2 = Split(s1(1), "+")
                 swByte = s2(0)
-                If s2.Length >= 2 Then badBlcokMax = s2(1)
+                If s2.Length >= 2 Then badBlockMax = s2(1)
             End If
         End If
 
