@@ -206,12 +206,12 @@ Public Class ClassApp
 
     Public Sub ThreadDowork(ByVal oper As Object)
 
-        Dim mOper As String = oper
+        Dim job As String = oper
         ' Oper is set before the Select, so even a "Cancel" request overwrites the operation name
         ' of a job still running. Unknown names only set Oper.
-        clsFlash.Oper = mOper
+        clsFlash.Oper = job
         ' With Option Compare Text these matches ignore case, so "checkid" runs CheckId.
-        Select Case mOper
+        Select Case job
 
             Case "Cancel"
                 clsFlash.Cancel = True

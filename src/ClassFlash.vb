@@ -520,21 +520,20 @@ Partial Friend Class ClassFlash
         End If
     End Function
 
-    Public Function CalcPar(ByRef mPar As UP2013Module.ModuleDLL.gPartStructure, ByVal SelectArea() As Boolean) As Boolean
+    Public Function CalcPar(ByRef par As UP2013Module.ModuleDLL.gPartStructure, ByVal SelectArea() As Boolean) As Boolean
         Dim maxcount, partsum As Integer
         Dim s As String
         Try
-            ReDim mPar.ParAddrFile(4, 0)
-            ReDim mPar.ParAddrCard(4, 0)
-            ReDim mPar.ParAddrChip(4, 0)
-            ReDim mPar.ParSize(4, 0)
-            ReDim mPar.ParCheckSum(4, 0)
-            ReDim mPar.DataSize(4)
-            ReDim mPar.AreaCheckSum(4)
+            ReDim par.ParAddrFile(4, 0)
+            ReDim par.ParAddrCard(4, 0)
+            ReDim par.ParAddrChip(4, 0)
+            ReDim par.ParSize(4, 0)
+            ReDim par.ParCheckSum(4, 0)
+            ReDim par.DataSize(4)
+            ReDim par.AreaCheckSum(4)
             ReDim mParCountArea(4)
-            ' The parameter named mPar hides the field of the same name, so every write to mPar
-            ' here goes to the caller's structure. mParCountArea and mParData00FF01 are still the
-            ' class fields.
+            ' Every write to par goes to the caller's structure, while mParCountArea and
+            ' mParData00FF01 are the class fields.
             ReDim mParData00FF01(4, mDev.SizeNandBlockSum(0) - 1)
             ' Only indexes 0..UBound(SizeNand) are parsed, so SelectArea needs at least that many
             ' entries.
@@ -554,26 +553,26 @@ Partial Friend Class ClassFlash
 
                 '初始化数组
                 If partsum > maxcount Then
-                    ReDim Preserve mPar.ParAddrFile(4, partsum)
-                    ReDim Preserve mPar.ParAddrCard(4, partsum)
-                    ReDim Preserve mPar.ParAddrChip(4, partsum)
-                    ReDim Preserve mPar.ParSize(4, partsum)
-                    ReDim Preserve mPar.ParCheckSum(4, partsum)
+                    ReDim Preserve par.ParAddrFile(4, partsum)
+                    ReDim Preserve par.ParAddrCard(4, partsum)
+                    ReDim Preserve par.ParAddrChip(4, partsum)
+                    ReDim Preserve par.ParSize(4, partsum)
+                    ReDim Preserve par.ParCheckSum(4, partsum)
                     maxcount = partsum
                 End If
 
                 If partsum = 0 Then
-                    mPar.ParAddrFile(i, 0) = 0
-                    mPar.ParAddrCard(i, 0) = 0
-                    mPar.ParAddrChip(i, 0) = 0
-                    mPar.ParSize(i, 0) = 0
-                    mPar.DataSize(i) = 0
+                    par.ParAddrFile(i, 0) = 0
+                    par.ParAddrCard(i, 0) = 0
+                    par.ParAddrChip(i, 0) = 0
+                    par.ParSize(i, 0) = 0
+                    par.DataSize(i) = 0
 
-                    mPar.ParCheckSum(i, 0) = 0
+                    par.ParCheckSum(i, 0) = 0
                     mParData00FF01(i, 0) = 0
                     mParCountArea(i) = 1
                 Else
-                    mPar.DataSize(i) = 0
+                    par.DataSize(i) = 0
                     For j As Integer = 0 To partsum - 1
                         spt = Split(parfile(j + 1), ",")
                         ' A line without exactly five fields is skipped and leaves zeros in its
@@ -581,19 +580,19 @@ Partial Friend Class ClassFlash
                         If spt.Length = 5 Then
                             ' The fields are hex: file address, card address, chip address, size
                             ' and checksum. Example: "1000" is 4096.
-                            mPar.ParAddrFile(i, j) = CLng("&h" + spt(0))
-                            mPar.ParAddrCard(i, j) = CLng("&h" + spt(1))
-                            mPar.ParAddrChip(i, j) = CLng("&h" + spt(2))
-                            mPar.ParSize(i, j) = CLng("&h" + spt(3))
-                            mPar.DataSize(i) += mPar.ParSize(i, j)
-                            mPar.ParCheckSum(i, j) = CLng("&h" + spt(4))
+                            par.ParAddrFile(i, j) = CLng("&h" + spt(0))
+                            par.ParAddrCard(i, j) = CLng("&h" + spt(1))
+                            par.ParAddrChip(i, j) = CLng("&h" + spt(2))
+                            par.ParSize(i, j) = CLng("&h" + spt(3))
+                            par.DataSize(i) += par.ParSize(i, j)
+                            par.ParCheckSum(i, j) = CLng("&h" + spt(4))
                             ' A checksum of 0 is classed 0, and one equal to size*255 is classed
                             ' 255, which are the sums that all-00 and all-FF bytes give. Anything
                             ' else is 1. Example: size &H800 (2048) with checksum &H7F800 (522240)
                             ' gives 255.
-                            If mPar.ParCheckSum(i, j) = 0 Then
+                            If par.ParCheckSum(i, j) = 0 Then
                                 mParData00FF01(i, j) = 0
-                            ElseIf mPar.ParCheckSum(i, j) = mPar.ParSize(i, j) * 255 Then
+                            ElseIf par.ParCheckSum(i, j) = par.ParSize(i, j) * 255 Then
                                 mParData00FF01(i, j) = 255
                             Else
                                 mParData00FF01(i, j) = 1
@@ -601,7 +600,7 @@ Partial Friend Class ClassFlash
                         End If
                     Next
                     ' If every line was malformed or every size was zero, the area is rejected.
-                    If mPar.DataSize(i) = 0 Then
+                    If par.DataSize(i) = 0 Then
                         ReportError("分区表错误", "解析分区表" & i.ToString & "错误[ECP3]! max=" & partsum.ToString)
                         CalcPar = False
                         Exit Function
@@ -616,17 +615,17 @@ Partial Friend Class ClassFlash
                         Dim checksum As Long = CLng("&H" & spt(4))
                         Dim s1 As Long = 0
                         For ii As Integer = 0 To partsum - 1
-                            s1 += mPar.ParCheckSum(i, ii)
+                            s1 += par.ParCheckSum(i, ii)
                         Next
                         If s1 <> checksum Then
                             ReportError("分区表错误", "解析分区表" & i & "错误[ECP01]! Area=" & i.ToString)
                             CalcPar = False
                             Exit Function
                         End If
-                        mPar.AreaCheckSum(i) = checksum
+                        par.AreaCheckSum(i) = checksum
                         ' The third header field, when present, sets the partition type. A new
                         ' buffer file gives "NewPar".
-                        If spt(2) <> "" Then mPar.ParType = spt(2)
+                        If spt(2) <> "" Then par.ParType = spt(2)
                     Else
                         ReportError("分区表错误", "解析分区表" & i & "错误[ECP02]!")
                         CalcPar = False
