@@ -32,7 +32,7 @@ Partial Class ClassFlash
         Dim res As gRes = clsDll.SetTimeout(mOpt.PulseNand, mOpt.TimeOutNand, timeout)
         res = clsDll.SetMd(mRep.Md)
 
-        Dim bit, md, pd, bw, page_size, block_size, block_sum, page, block As Integer
+        Dim bit, md, pd, bw, page_size, block_size, block_sum, page As Integer
         Dim adr, block_adr(mDev.Md - 1), srcadr(mDev.Md - 1) As Long
         Dim l, m As Integer
         Dim addr4(0) As String
@@ -49,13 +49,8 @@ Partial Class ClassFlash
                 block_sum = mDev.SizeNandBlockSum(pd)
 
                 page = 0
-                block = 0
 
                 adr = 0
-                For m = 0 To mDev.Md - 1
-                    block_adr(m) = block
-                    srcadr(m) = block * block_size
-                Next
                 Do
                     prog = adr * 100 / block_sum
                     If old_prog <> prog Then
